@@ -1,0 +1,94 @@
+// Stand-in for DotNetNuke's common helpers (DNN, the host program, is not in this project).
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Reflection;
+using System.Web;
+using System.Web.Hosting;
+
+namespace DotNetNuke.Common
+{
+    public class Globals
+    {
+        public static string ApplicationPath
+        {
+            get { return HostingEnvironment.ApplicationVirtualPath == null ? string.Empty : HostingEnvironment.ApplicationVirtualPath.TrimEnd('/'); }
+        }
+
+        public static string ApplicationMapPath
+        {
+            get { return (HostingEnvironment.ApplicationPhysicalPath ?? AppDomain.CurrentDomain.BaseDirectory).TrimEnd('/', '\\'); }
+        }
+
+        public static string NavigateURL(int tabID)
+        {
+            return NavigateURL(tabID, string.Empty);
+        }
+
+        public static string NavigateURL(int tabID, string controlKey, params string[] additionalParameters)
+        {
+            string url = ApplicationPath + "/Default.aspx?tabid=" + tabID;
+            if (!string.IsNullOrEmpty(controlKey)) url += "&ctl=" + controlKey;
+            foreach (string parameter in additionalParameters)
+            {
+                if (!string.IsNullOrEmpty(parameter)) url += "&" + parameter;
+            }
+            return url;
+        }
+    }
+}
+
+namespace DotNetNuke.Common.Utilities
+{
+    public class Null
+    {
+        public static readonly int NullInteger = -1;
+        public static readonly DateTime NullDate = DateTime.MinValue;
+        public static readonly string NullString = string.Empty;
+    }
+
+    /// <summary>
+    /// Fills objects from a reader: each column to the public property or field of that name.
+    /// </summary>
+    public class CBO
+    {
+        public static T FillObject<T>(IDataReader reader) where T : new()
+        {
+            using (reader)
+            {
+                return reader.Read() ? Fill<T>(reader) : default(T);
+            }
+        }
+
+        public static List<T> FillCollection<T>(IDataReader reader) where T : new()
+        {
+            List<T> list = new List<T>();
+            using (reader)
+            {
+                while (reader.Read()) list.Add(Fill<T>(reader));
+            }
+            return list;
+        }
+
+        private static T Fill<T>(IDataReader reader) where T : new()
+        {
+            object target = new T();
+            for (int i = 0; i < reader.FieldCount; i++)
+            {
+                object value = reader.IsDBNull(i) ? null : reader.GetValue(i);
+                MemberInfo[] members = typeof(T).GetMember(reader.GetName(i), MemberTypes.Property | MemberTypes.Field, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                foreach (MemberInfo member in members)
+                {
+                    PropertyInfo property = member as PropertyInfo;
+                    FieldInfo field = member as FieldInfo;
+                    Type type = property != null ? property.PropertyType : field.FieldType;
+                    if (value == null && type.IsValueType) continue;
+                    object converted = value == null ? null : Convert.ChangeType(value, Nullable.GetUnderlyingType(type) ?? type);
+                    if (property != null && property.CanWrite) property.SetValue(target, converted, null);
+                    if (field != null) field.SetValue(target, converted);
+                }
+            }
+            return (T)target;
+        }
+    }
+}

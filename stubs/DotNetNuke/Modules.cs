@@ -1,0 +1,100 @@
+// Stand-in for DotNetNuke's modules (DNN, the host program, is not in this project): read from the
+// DesktopModules, ModuleDefinitions, ModuleControls, Modules, TabModules, Tabs, ModulePermission
+// and ModuleSettings tables.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+
+using DotNetNuke.Common.Utilities;
+using DotNetNuke.Data;
+
+namespace DotNetNuke.Entities.Modules
+{
+    /// <summary>
+    /// A module as it stands on one page (one tab module).
+    /// </summary>
+    public class ModuleInfo
+    {
+        public int ModuleID = Null.NullInteger;
+        public int TabID = Null.NullInteger;
+        public int TabModuleID = Null.NullInteger;
+        public int PortalID;
+        public int ModuleDefID;
+        public int DesktopModuleID;
+        public string ModuleTitle;
+        public string FriendlyName;
+        public string TabPath;
+        public DateTime CreatedDate;
+        /// <summary>
+        /// The names of the roles with the module's EDIT permission, ';'-joined.
+        /// </summary>
+        public string AuthorizedEditRoles;
+    }
+
+    public class DesktopModuleInfo
+    {
+        public int DesktopModuleID;
+        public string ModuleName;
+        public string FriendlyName;
+        public string Version;
+    }
+
+    public class ModuleController
+    {
+        private const string ModuleSql = "SELECT m.ModuleID, tm.TabID, tm.TabModuleID, m.PortalID, m.ModuleDefID, md.DesktopModuleID, tm.ModuleTitle, md.FriendlyName, t.TabPath, m.CreatedOnDate AS CreatedDate, "
+            + "(SELECT ';' || group_concat(r.RoleName, ';') || ';' FROM {databaseOwner}{objectQualifier}ModulePermission mp JOIN {databaseOwner}{objectQualifier}Roles r ON r.RoleID = mp.RoleID WHERE mp.ModuleID = m.ModuleID AND mp.PermissionKey = 'EDIT') AS AuthorizedEditRoles "
+            + "FROM {databaseOwner}{objectQualifier}Modules m JOIN {databaseOwner}{objectQualifier}TabModules tm ON tm.ModuleID = m.ModuleID "
+            + "JOIN {databaseOwner}{objectQualifier}Tabs t ON t.TabID = tm.TabID JOIN {databaseOwner}{objectQualifier}ModuleDefinitions md ON md.ModuleDefID = m.ModuleDefID "
+            + "WHERE m.IsDeleted = 0 AND tm.IsDeleted = 0 AND t.IsDeleted = 0 AND ";
+
+        /// <summary>
+        /// With a null tab id, the module on the first page that holds it.
+        /// </summary>
+        public ModuleInfo GetModule(int moduleID, int tabID)
+        {
+            return CBO.FillObject<ModuleInfo>(DataProvider.Instance().Query(ModuleSql + "m.ModuleID = @p0 AND (@p1 = -1 OR tm.TabID = @p1) ORDER BY tm.TabModuleID", moduleID, tabID));
+        }
+
+        public ModuleInfo GetModule(int moduleID, int tabID, bool ignoreCache)
+        {
+            return GetModule(moduleID, tabID);
+        }
+
+        public ModuleInfo GetTabModule(int tabModuleID)
+        {
+            return CBO.FillObject<ModuleInfo>(DataProvider.Instance().Query(ModuleSql + "tm.TabModuleID = @p0", tabModuleID));
+        }
+
+        /// <summary>
+        /// The first module of that definition on the portal.
+        /// </summary>
+        public ModuleInfo GetModuleByDefinition(int portalId, string friendlyName)
+        {
+            return CBO.FillObject<ModuleInfo>(DataProvider.Instance().Query(ModuleSql + "m.PortalID = @p0 AND md.FriendlyName = @p1 ORDER BY tm.TabModuleID", portalId, friendlyName));
+        }
+
+        /// <summary>
+        /// Every module of that definition on the portal, once for each page that holds it.
+        /// </summary>
+        public ArrayList GetModulesByDefinition(int portalId, string friendlyName)
+        {
+            return new ArrayList(CBO.FillCollection<ModuleInfo>(DataProvider.Instance().Query(ModuleSql + "m.PortalID = @p0 AND md.FriendlyName = @p1 ORDER BY tm.TabModuleID", portalId, friendlyName)));
+        }
+
+        /// <summary>
+        /// The stand-in keeps no cache: every read goes to the tables.
+        /// </summary>
+        public void ClearCache(int tabId)
+        {
+        }
+    }
+
+    public class DesktopModuleController
+    {
+        public DesktopModuleInfo GetDesktopModule(int desktopModuleId)
+        {
+            return CBO.FillObject<DesktopModuleInfo>(DataProvider.Instance().Query("SELECT * FROM {databaseOwner}{objectQualifier}DesktopModules WHERE DesktopModuleID = @p0", desktopModuleId));
+        }
+    }
+}
