@@ -86,6 +86,7 @@ namespace DordeTra
         public int TabId;
         public string TabPath;
         public string ModuleTitle;
+        public DateTime CreatedDate;
     }
 
     public struct ItemCategoryInfo

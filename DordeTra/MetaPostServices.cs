@@ -119,6 +119,7 @@ namespace DordeTra
             info.TabId = module.TabID;
             info.TabPath = module.TabPath;
             info.ModuleTitle = module.ModuleTitle;
+            info.CreatedDate = module.CreatedDate;
             return info;
         }
 

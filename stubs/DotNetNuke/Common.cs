@@ -47,6 +47,17 @@ namespace DotNetNuke.Common.Utilities
         public static readonly string NullString = string.Empty;
     }
 
+    public class HtmlUtils
+    {
+        /// <summary>
+        /// The text without its HTML tags; with retainSpace, each tag leaves a space.
+        /// </summary>
+        public static string StripTags(string html, bool retainSpace)
+        {
+            return System.Text.RegularExpressions.Regex.Replace(html ?? string.Empty, "<[^>]*>", retainSpace ? " " : string.Empty);
+        }
+    }
+
     /// <summary>
     /// Fills objects from a reader: each column to the public property or field of that name.
     /// </summary>

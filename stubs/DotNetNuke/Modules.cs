@@ -83,6 +83,46 @@ namespace DotNetNuke.Entities.Modules
         }
 
         /// <summary>
+        /// Saves the module's title on the pages that hold it.
+        /// </summary>
+        public void UpdateModule(ModuleInfo module)
+        {
+            DataProvider.Instance().Query("UPDATE {databaseOwner}{objectQualifier}TabModules SET ModuleTitle = @p1 WHERE ModuleID = @p0", module.ModuleID, module.ModuleTitle).Close();
+        }
+
+        public Hashtable GetModuleSettings(int moduleId)
+        {
+            return ReadSettings("SELECT SettingName, SettingValue FROM {databaseOwner}{objectQualifier}ModuleSettings WHERE ModuleID = @p0", moduleId);
+        }
+
+        public void UpdateModuleSetting(int moduleId, string settingName, string settingValue)
+        {
+            DataProvider.Instance().Query("DELETE FROM {databaseOwner}{objectQualifier}ModuleSettings WHERE ModuleID = @p0 AND SettingName = @p1; "
+                + "INSERT INTO {databaseOwner}{objectQualifier}ModuleSettings (ModuleID, SettingName, SettingValue) VALUES (@p0, @p1, @p2)", moduleId, settingName, settingValue).Close();
+        }
+
+        public Hashtable GetTabModuleSettings(int tabModuleId)
+        {
+            return ReadSettings("SELECT SettingName, SettingValue FROM {databaseOwner}{objectQualifier}TabModuleSettings WHERE TabModuleID = @p0", tabModuleId);
+        }
+
+        public void UpdateTabModuleSetting(int tabModuleId, string settingName, string settingValue)
+        {
+            DataProvider.Instance().Query("DELETE FROM {databaseOwner}{objectQualifier}TabModuleSettings WHERE TabModuleID = @p0 AND SettingName = @p1; "
+                + "INSERT INTO {databaseOwner}{objectQualifier}TabModuleSettings (TabModuleID, SettingName, SettingValue) VALUES (@p0, @p1, @p2)", tabModuleId, settingName, settingValue).Close();
+        }
+
+        private static Hashtable ReadSettings(string sql, int id)
+        {
+            Hashtable settings = new Hashtable();
+            using (IDataReader reader = DataProvider.Instance().Query(sql, id))
+            {
+                while (reader.Read()) settings[reader.GetString(0)] = reader.IsDBNull(1) ? string.Empty : reader.GetString(1);
+            }
+            return settings;
+        }
+
+        /// <summary>
         /// The stand-in keeps no cache: every read goes to the tables.
         /// </summary>
         public void ClearCache(int tabId)

@@ -1,12 +1,14 @@
 // Stand-in for DotNetNuke's portals (DNN, the host program, is not in this project): read from the
 // Portals and Roles tables.
 using System;
+using System.Collections;
 using System.Data;
 using System.IO;
 using System.Web;
 
 using DotNetNuke.Common;
 using DotNetNuke.Data;
+using DotNetNuke.Entities.Modules;
 
 namespace DotNetNuke.Entities.Portals
 {
@@ -40,6 +42,11 @@ namespace DotNetNuke.Entities.Portals
                 DefaultLanguage = (string)reader["DefaultLanguage"];
                 HomeDirectory = Globals.ApplicationPath + "/" + ((string)reader["HomeDirectory"]).Trim('/') + "/";
             }
+        }
+
+        public static Hashtable GetModuleSettings(int moduleId)
+        {
+            return new ModuleController().GetModuleSettings(moduleId);
         }
 
         /// <summary>
