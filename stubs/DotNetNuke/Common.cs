@@ -35,6 +35,16 @@ namespace DotNetNuke.Common
             }
             return url;
         }
+
+        /// <summary>
+        /// The HTML with each relative src or background path (no scheme, not rooted) made to start
+        /// with the upload directory.
+        /// </summary>
+        public static string ManageUploadDirectory(string strHTML, string strUploadDirectory)
+        {
+            if (string.IsNullOrEmpty(strHTML)) return strHTML;
+            return System.Text.RegularExpressions.Regex.Replace(strHTML, @"(\b(?:src|background)\s*=\s*[""']?)(?![a-z][\w+.-]*:|/|#|[""'])", "$1" + strUploadDirectory, System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+        }
     }
 }
 

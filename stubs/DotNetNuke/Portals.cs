@@ -57,4 +57,20 @@ namespace DotNetNuke.Entities.Portals
             get { return Path.Combine(Globals.ApplicationMapPath, HomeDirectory.Substring(Globals.ApplicationPath.Length + 1).Replace('/', Path.DirectorySeparatorChar)); }
         }
     }
+
+    public class PortalController
+    {
+        /// <summary>
+        /// The portal's settings from the PortalSettings table.
+        /// </summary>
+        public static System.Collections.Generic.Dictionary<string, string> GetPortalSettingsDictionary(int portalId)
+        {
+            System.Collections.Generic.Dictionary<string, string> settings = new System.Collections.Generic.Dictionary<string, string>();
+            using (IDataReader reader = DataProvider.Instance().Query("SELECT SettingName, SettingValue FROM {databaseOwner}{objectQualifier}PortalSettings WHERE PortalID = @p0", portalId))
+            {
+                while (reader.Read()) settings[reader.GetString(0)] = reader.IsDBNull(1) ? string.Empty : reader.GetString(1);
+            }
+            return settings;
+        }
+    }
 }

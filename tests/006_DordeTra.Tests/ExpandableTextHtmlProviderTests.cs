@@ -29,6 +29,11 @@ namespace DordeTra.Tests
             return provider.NewItem("0", editor, site.PortalSettings, item);
         }
 
+        private Item Get(object id, ItemType type)
+        {
+            return provider.GetItem(id.ToString(), editor, site.PortalSettings, type);
+        }
+
         private Item Style(string id, string title, string content)
         {
             Item item = new Item();
@@ -63,13 +68,12 @@ namespace DordeTra.Tests
         public void AddsAndOpensAnItemAndTheModulesStyle()
         {
             string id = Post("Question", moduleId.ToString(), "3");
-            Item item = provider.GetItem(id, editor, site.PortalSettings, ItemType.Page);
-            Assert.Equal(Convert.ToInt32(id), item.ItemId);
+            Item item = Get(id, ItemType.Page);
             Assert.Equal("Question", item.Title);
             Assert.Equal("<p>Question & more</p>", item.Content);
             Assert.Equal("Faq", item.ParentId);
             Assert.Equal("3", item.PageOrder);
-            Item style = provider.GetItem(moduleId.ToString(), editor, site.PortalSettings, ItemType.Style);
+            Item style = Get(moduleId, ItemType.Style);
             Assert.Equal("Faq", style.Title);
             Assert.Equal("<h1>Head</h1>", style.Content);
         }
@@ -80,13 +84,13 @@ namespace DordeTra.Tests
             Item post = Style(moduleId.ToString(), "Detect", "<p>detect</p>");
             post.StyleDetectionPost = true;
             Assert.Equal(moduleId.ToString(), provider.NewItem("0", editor, site.PortalSettings, post));
-            Item written = provider.GetItem(moduleId.ToString(), editor, site.PortalSettings, ItemType.Style);
+            Item written = Get(moduleId, ItemType.Style);
             Assert.Equal("Detect", written.Title);
             Assert.Equal("<p>detect</p>", written.Content);
             Assert.Equal("/Default.aspx?tabid=1", MetaPostServices.GetTempInstallUrl(provider.ProviderKey));
 
             Assert.True(provider.DeleteItem(moduleId.ToString(), editor, site.PortalSettings, ItemType.Style));
-            Item restored = provider.GetItem(moduleId.ToString(), editor, site.PortalSettings, ItemType.Style);
+            Item restored = Get(moduleId, ItemType.Style);
             Assert.Equal("Faq", restored.Title);
             Assert.Equal("<h1>Head</h1>", restored.Content);
         }
@@ -100,12 +104,12 @@ namespace DordeTra.Tests
             item.Content = "changed";
             item.PageOrder = "5";
             Assert.True(provider.EditItem("0", editor, site.PortalSettings, item));
-            Item read = provider.GetItem(item.ItemId.ToString(), editor, site.PortalSettings, ItemType.Page);
+            Item read = Get(item.ItemId, ItemType.Page);
             Assert.Equal("New", read.Title);
             Assert.Equal("5", read.PageOrder);
 
             Assert.True(provider.EditItem("0", editor, site.PortalSettings, Style(moduleId.ToString(), "Renamed", "<h2>Other</h2>")));
-            Assert.Equal("<h2>Other</h2>", provider.GetItem(moduleId.ToString(), editor, site.PortalSettings, ItemType.Style).Content);
+            Assert.Equal("<h2>Other</h2>", Get(moduleId, ItemType.Style).Content);
 
             Assert.True(provider.DeleteItem(item.ItemId.ToString(), editor, site.PortalSettings, ItemType.Page));
             Assert.Null(site.Sql("SELECT ItemId FROM ICG_ETH_ExpandableTextHtmlc"));

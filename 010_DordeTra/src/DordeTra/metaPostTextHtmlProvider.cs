@@ -191,7 +191,7 @@ namespace DordeTra
 					// Update the cache
 					ModuleController ctrl = new ModuleController();
 
-					ModuleInfo moduleInfo = ctrl.GetModule(returningItem.ModuleId, Null.NullInteger, false);
+					ModuleInfo moduleInfo = ctrl.GetModule(Convert.ToInt32(item.StyleId), Null.NullInteger, false);
 					MetaPostServices.SetTempInstallUrl(this.ProviderKey, Globals.NavigateURL(moduleInfo.TabID));
 
 					MetaPostServices.RefreshCache(moduleInfo, ctrl);
