@@ -219,7 +219,7 @@ namespace DordeTra
 			this._portalSettings = portalSettings;
 
 			// replace the images
-			string regexImgSrc = "(?<firstpart><img[^>]+?src=\")(?<src>" + portalSettings.HomeDirectory + "[^\"]+?)(?<thirdpart>\"[^>]*?>)";
+			string regexImgSrc = "(?<firstpart><img[^>]+?src=\")(?:https?://[^/\"]+)?(?<src>" + portalSettings.HomeDirectory + "[^\"]+?)(?<thirdpart>\"[^>]*?>)";
 			RegexOptions options = RegexOptions.IgnoreCase | RegexOptions.Singleline;
 			item.Content = System.Text.RegularExpressions.Regex.Replace(item.Content, regexImgSrc, new MatchEvaluator(this.ReplaceImageTokens), options);
 

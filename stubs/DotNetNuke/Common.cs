@@ -33,7 +33,20 @@ namespace DotNetNuke.Common
             {
                 if (!string.IsNullOrEmpty(parameter)) url += "&" + parameter;
             }
-            return url;
+            return url + LanguageParameter();
+        }
+
+        /// <summary>
+        /// With more than one locale enabled, DNN's URLs also name the page's language: the current
+        /// culture's, else the current portal's default.
+        /// </summary>
+        private static string LanguageParameter()
+        {
+            if (DotNetNuke.Services.Localization.Localization.GetEnabledLocales().Count < 2) return string.Empty;
+            string language = System.Threading.Thread.CurrentThread.CurrentCulture.Name;
+            DotNetNuke.Entities.Portals.PortalSettings portal = HttpContext.Current == null ? null : HttpContext.Current.Items["PortalSettings"] as DotNetNuke.Entities.Portals.PortalSettings;
+            if (language.Length == 0 && portal != null) language = portal.DefaultLanguage;
+            return language.Length == 0 ? string.Empty : "&language=" + language;
         }
     }
 }

@@ -1,10 +1,13 @@
 // Stand-in for DotNetNuke's localization (DNN, the host program, is not in this project): strings
 // read from the resx files in the site.
 using System;
+using System.Collections.Specialized;
 using System.IO;
 using System.Xml;
 
 using DotNetNuke.Common;
+using DotNetNuke.Common.Utilities;
+using DotNetNuke.Data;
 
 namespace DotNetNuke.Services.Localization
 {
@@ -34,6 +37,38 @@ namespace DotNetNuke.Services.Localization
         public static string GetString(string key, string resourceFileRoot)
         {
             return GetString(key, resourceFileRoot, null);
+        }
+
+        /// <summary>
+        /// The locales of the Languages table, by code.
+        /// </summary>
+        public static LocaleCollection GetEnabledLocales()
+        {
+            LocaleCollection locales = new LocaleCollection();
+            foreach (Locale locale in CBO.FillCollection<Locale>(DataProvider.Instance().Query("SELECT CultureCode AS Code, CultureName AS Text FROM {databaseOwner}{objectQualifier}Languages ORDER BY CultureCode")))
+            {
+                locales.Add(locale.Code, locale);
+            }
+            return locales;
+        }
+    }
+
+    public class Locale
+    {
+        public string Code;
+        public string Text;
+    }
+
+    public class LocaleCollection : NameObjectCollectionBase
+    {
+        public Locale this[string key]
+        {
+            get { return (Locale)BaseGet(key); }
+        }
+
+        public void Add(string key, Locale value)
+        {
+            BaseAdd(key, value);
         }
     }
 }
