@@ -7,4 +7,3 @@ namespace DotNetNuke.Entities.Content.Common { internal class NamespaceMarker { 
 namespace DotNetNuke.Security.Membership { internal class NamespaceMarker { } }
 namespace DotNetNuke.Services.Tokens { internal class NamespaceMarker { } }
 namespace DotNetNuke.Entities.Tabs { internal class NamespaceMarker { } }
-namespace DotNetNuke.Security.Roles { internal class NamespaceMarker { } }
