@@ -48,9 +48,13 @@ namespace DotNetNuke.Data
             }
         }
 
+        /// <summary>
+        /// "Journal Mode=Default": Mono's connection otherwise sets journal_mode=Delete on each
+        /// open, undoing the install script's WAL mode (where a reader blocks other writers).
+        /// </summary>
         private SqliteConnection Open()
         {
-            SqliteConnection connection = new SqliteConnection(ConnectionString);
+            SqliteConnection connection = new SqliteConnection(ConnectionString + ";Journal Mode=Default");
             connection.Open();
             using (SqliteCommand command = new SqliteCommand("PRAGMA busy_timeout = 5000", connection))
             {
