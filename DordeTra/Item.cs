@@ -22,6 +22,7 @@ namespace DordeTra
         public string Link;
         public string Permalink;
         public string Keywords;
+        public string SeoFriendlyTitle;
         public string ParentId;
         public string PageOrder;
         public string StyleId;

@@ -119,13 +119,13 @@ namespace DordeTra
                 int count = 0;
                 foreach (ZLDNN.Modules.DNNArticle.DNNArticlePageInfo ap in RecentPages)
                 {
-                    count++;
-                    if (count >= numberOfItems) break;
                     Item item = new Item();
                     item.ItemId = ap.ItemId.ToString();
                     item.Title = HtmlUtils.StripTags(HttpUtility.HtmlDecode(ap.Title), false);
                     item.Content = HttpUtility.HtmlDecode(ap.Content);
                     items.Add(item);
+                    count++;
+                    if (count >= numberOfItems) break;
                 }
             }
             else 
@@ -387,13 +387,12 @@ namespace DordeTra
         {
             int intModuleId = 0;
             System.Collections.Generic.List<ItemCategory> itemCategories = new System.Collections.Generic.List<ItemCategory>();
+            intModuleId = Convert.ToInt32(GetModuleIdFromItemId(itemId, portalSettings.PortalId));
             ZLDNN.Modules.DNNArticle.DNNArticleController controller = new ZLDNN.Modules.DNNArticle.DNNArticleController();
             ZLDNN.Modules.DNNArticle.DNNArticleInfo a = controller.GetDNNArticle(intModuleId, Convert.ToInt32(itemId));
 
             ZLDNN.Modules.DNNArticle.ArticleAssignedCategoriesController controllerAssignedCategories = new ZLDNN.Modules.DNNArticle.ArticleAssignedCategoriesController();
             List<ZLDNN.Modules.DNNArticle.CategoryInfo> acCategories = controllerAssignedCategories.GetArticleCategoriesByArticleID(a.ItemId);
-
-            intModuleId = Convert.ToInt32(GetModuleIdFromItemId(itemId, portalSettings.PortalId));
 
             //set a number of or before
             ZLDNN.Modules.DNNArticle.CategoryController controllerCat = new ZLDNN.Modules.DNNArticle.CategoryController();

@@ -45,6 +45,11 @@ namespace DotNetNuke.Common.Utilities
         public static readonly int NullInteger = -1;
         public static readonly DateTime NullDate = DateTime.MinValue;
         public static readonly string NullString = string.Empty;
+
+        public static bool IsNull(object value)
+        {
+            return value == null || value is DBNull || value.Equals(NullInteger) || value.Equals(NullDate) || value.Equals(NullString);
+        }
     }
 
     public class HtmlUtils

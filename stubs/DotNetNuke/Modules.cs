@@ -14,10 +14,9 @@ namespace DotNetNuke.Entities.Modules
     /// <summary>
     /// A module as it stands on one page (one tab module).
     /// </summary>
-    public class ModuleInfo
+    public class ModuleInfo : DotNetNuke.Entities.Content.ContentItem
     {
         public int ModuleID = Null.NullInteger;
-        public int TabID = Null.NullInteger;
         public int TabModuleID = Null.NullInteger;
         public int PortalID;
         public int ModuleDefID;
@@ -30,6 +29,10 @@ namespace DotNetNuke.Entities.Modules
         /// The names of the roles with the module's EDIT permission, ';'-joined.
         /// </summary>
         public string AuthorizedEditRoles;
+        /// <summary>
+        /// The module definition's view control (the one without a control key).
+        /// </summary>
+        public string ControlSrc;
     }
 
     public class DesktopModuleInfo
@@ -44,6 +47,7 @@ namespace DotNetNuke.Entities.Modules
     {
         private const string ModuleSql = "SELECT m.ModuleID, tm.TabID, tm.TabModuleID, m.PortalID, m.ModuleDefID, md.DesktopModuleID, tm.ModuleTitle, md.FriendlyName, t.TabPath, m.CreatedOnDate AS CreatedDate, "
             + "(SELECT ';' || group_concat(r.RoleName, ';') || ';' FROM {databaseOwner}{objectQualifier}ModulePermission mp JOIN {databaseOwner}{objectQualifier}Roles r ON r.RoleID = mp.RoleID WHERE mp.ModuleID = m.ModuleID AND mp.PermissionKey = 'EDIT') AS AuthorizedEditRoles "
+            + ", (SELECT mc.ControlSrc FROM {databaseOwner}{objectQualifier}ModuleControls mc WHERE mc.ModuleDefID = m.ModuleDefID AND IFNULL(mc.ControlKey, '') = '') AS ControlSrc "
             + "FROM {databaseOwner}{objectQualifier}Modules m JOIN {databaseOwner}{objectQualifier}TabModules tm ON tm.ModuleID = m.ModuleID "
             + "JOIN {databaseOwner}{objectQualifier}Tabs t ON t.TabID = tm.TabID JOIN {databaseOwner}{objectQualifier}ModuleDefinitions md ON md.ModuleDefID = m.ModuleDefID "
             + "WHERE m.IsDeleted = 0 AND tm.IsDeleted = 0 AND t.IsDeleted = 0 AND ";

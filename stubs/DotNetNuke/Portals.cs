@@ -44,6 +44,14 @@ namespace DotNetNuke.Entities.Portals
             }
         }
 
+        /// <summary>
+        /// The portal's e-mail address: its administrator's.
+        /// </summary>
+        public string Email
+        {
+            get { return new DotNetNuke.Entities.Users.UserController().GetUser(PortalId, AdministratorId).Email; }
+        }
+
         public static Hashtable GetModuleSettings(int moduleId)
         {
             return new ModuleController().GetModuleSettings(moduleId);
