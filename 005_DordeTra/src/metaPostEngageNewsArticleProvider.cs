@@ -134,7 +134,7 @@ namespace DordeTra
                     item.ItemId = dr["ItemId"].ToString();
                     itemList.Add(item);
                     
-                    if (i >= numberOfItems)
+                    if (i + 1 >= numberOfItems)
                         break;
                     
                     i = i + 1;
