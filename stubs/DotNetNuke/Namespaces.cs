@@ -7,8 +7,5 @@ namespace DotNetNuke.Entities.Content.Common { internal class NamespaceMarker { 
 namespace DotNetNuke.Security.Membership { internal class NamespaceMarker { } }
 namespace DotNetNuke.Services.Tokens { internal class NamespaceMarker { } }
 namespace DotNetNuke.Entities.Tabs { internal class NamespaceMarker { } }
-<<<<<<< HEAD
 namespace DotNetNuke.Security { internal class NamespaceMarker { } }
 namespace DotNetNuke.Security.Permissions { internal class NamespaceMarker { } }
-=======
->>>>>>> p008
