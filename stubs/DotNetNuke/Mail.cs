@@ -42,7 +42,12 @@ namespace DotNetNuke.Services.Mail
             message.Body = body;
             message.BodyEncoding = bodyEncoding;
             message.IsBodyHtml = bodyFormat == MailFormat.Html;
+            // Outside a hosted site (tests), System.Web's configuration fails on a made-up request,
+            // which SmtpClient's settings would go through.
+            System.Web.HttpContext context = System.Web.HttpContext.Current;
+            System.Web.HttpContext.Current = null;
             SmtpClient client = new SmtpClient();
+            System.Web.HttpContext.Current = context;
             client.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory;
             client.PickupDirectoryLocation = folder;
             client.Send(message);
