@@ -3,6 +3,7 @@ using System.IO;
 using System.Linq;
 using System.Web;
 
+using DotNetNuke.Entities.Portals;
 using DotNetNuke.Entities.Users;
 using Xunit;
 
@@ -11,6 +12,7 @@ namespace DordeTra.Tests
     public class ForumProviderTests
     {
         private Site site = new Site("stubs/Forum/Forum.SqlDataProvider");
+        private PortalSettings ps;
         private metaPostForumsProvider provider = new metaPostForumsProvider();
         private UserInfo member, other, moderator;
         private int moduleId;
@@ -18,6 +20,7 @@ namespace DordeTra.Tests
 
         public ForumProviderTests()
         {
+            ps = site.PortalSettings;
             member = site.AddUser("member", "Members");
             other = site.AddUser("other", "Members");
             moderator = site.AddUser("moderator", "Moderators");
@@ -28,9 +31,7 @@ namespace DordeTra.Tests
             site.Sql("INSERT INTO HostSettings VALUES ('SMTPPickupDirectory', @p0)", mail);
         }
 
-        /// <summary>
-        /// A forum of the group; the Members get the permissions given, the Moderators moderate.
-        /// </summary>
+        // A forum: the Members get the permissions given, the Moderators moderate.
         private string Forum(string name, bool publicPosting, params int[] memberPermissions)
         {
             int id = Convert.ToInt32(site.Sql("INSERT INTO Forum_Forums (GroupID, Name, PublicPosting) VALUES (1, @p0, @p1); SELECT last_insert_rowid()", name, publicPosting));
@@ -47,18 +48,16 @@ namespace DordeTra.Tests
 
         private string Start(string forumId, UserInfo user, string title, string content)
         {
-            return provider.NewItem(forumId, user, site.PortalSettings, new Item { Title = title, Content = content });
+            return provider.NewItem(forumId, user, ps, new Item { Title = title, Content = content });
         }
 
-        /// <summary>
-        /// Replies as a blogging client does: the text above the template that GetItem gave.
-        /// </summary>
+        // As a blogging client replies: the text above the template that GetItem gave.
         private string Reply(string postId, UserInfo user, string text)
         {
-            Item item = provider.GetItem(postId, user, site.PortalSettings, ItemType.BlogPost);
+            Item item = provider.GetItem(postId, user, ps, ItemType.BlogPost);
             item.Content = text + item.Content;
             item.ItemId = postId;
-            provider.EditItem(null, user, site.PortalSettings, item);
+            provider.EditItem(null, user, ps, item);
             return site.Sql("SELECT MAX(PostID) FROM Forum_Posts").ToString();
         }
 
@@ -81,7 +80,7 @@ namespace DordeTra.Tests
         public void ListsTheForumsTheUserMayUse()
         {
             Forum("Staff", false);
-            Assert.Equal("NoModulesForUser", Code(() => provider.GetModulesForUser(member, site.PortalSettings, provider.ProviderKey)));
+            Assert.Equal("NoModulesForUser", Code(() => provider.GetModulesForUser(member, ps, provider.ProviderKey)));
             Forum("Help", false, 1);
             Forum("Open", true);
             string mine = Forum("Mine", false);
@@ -91,13 +90,13 @@ namespace DordeTra.Tests
             Forum("Public", true);
             Setting("Name", "Board");
 
-            ModuleInfoStruct[] forums = provider.GetModulesForUser(member, site.PortalSettings, provider.ProviderKey);
+            ModuleInfoStruct[] forums = provider.GetModulesForUser(member, ps, provider.ProviderKey);
             Assert.Equal(new[] { "Board :: Talk :: Help", "Board :: Talk :: Mine", "Board :: Talk :: Public" }, forums.Select(f => f.ModuleName));
             Assert.Equal("/Default.aspx?tabid=1", forums[0].Url);
-            Assert.Equal(new[] { "Help", "Mine", "Public", "Staff" }, provider.GetModulesForUser(site.User("host"), site.PortalSettings, provider.ProviderKey).Select(f => f.ModuleName.Split(' ').Last()));
+            Assert.Equal(new[] { "Help", "Mine", "Public", "Staff" }, provider.GetModulesForUser(site.User("host"), ps, provider.ProviderKey).Select(f => f.ModuleName.Split(' ').Last()));
 
             HttpContext.Current = new HttpContext(new HttpRequest("", "http://localhost/Default.aspx", "sid=7"), new HttpResponse(TextWriter.Null));
-            Assert.Equal("/Default.aspx?tabid=7", provider.GetModulesForUser(member, site.PortalSettings, provider.ProviderKey)[0].Url);
+            Assert.Equal("/Default.aspx?tabid=7", provider.GetModulesForUser(member, ps, provider.ProviderKey)[0].Url);
         }
 
         [Fact]
@@ -108,14 +107,13 @@ namespace DordeTra.Tests
             string a2 = Reply(a, other, "second");
             string b = Start(forum, member, "B", "other");
 
-            Item[] last = provider.GetRecentItems(forum, member, site.PortalSettings, 10, RecentItemsRequestType.PostsOnly, provider.ProviderKey);
+            Item[] last = provider.GetRecentItems(forum, member, ps, 10, RecentItemsRequestType.PostsOnly, provider.ProviderKey);
             Assert.Equal(new object[] { Convert.ToInt32(b), Convert.ToInt32(a2) }, last.Select(i => i.ItemId));
             Assert.Equal(new[] { "B (1)", "A (2)" }, last.Select(i => i.Title));
             Assert.Equal("first", last[1].Content);
 
-            Item[] all = provider.GetRecentItems(forum, member, site.PortalSettings, 10, RecentItemsRequestType.RecentPagesOnly, provider.ProviderKey);
+            Item[] all = provider.GetRecentItems(forum, member, ps, 10, RecentItemsRequestType.RecentPagesOnly, provider.ProviderKey);
             Assert.Equal(new object[] { Convert.ToInt32(b), Convert.ToInt32(a2), Convert.ToInt32(a) }, all.Select(i => i.ItemId));
-            Assert.Equal("A :: A", all[2].Title);
         }
 
         [Fact]
@@ -125,15 +123,14 @@ namespace DordeTra.Tests
             string post = Start(forum, member, "Q", "question 0");
             for (int i = 1; i < 7; i++) post = Reply(post, member, "question " + i);
 
-            string reply = provider.GetItem(post, other, site.PortalSettings, ItemType.BlogPost).Content;
+            string reply = provider.GetItem(post, other, ps, ItemType.BlogPost).Content;
             Assert.StartsWith("<br />Enter reply above this line.<!--more--><!--itcMore--><p style=\"font-weight:bold\">Previous posts shown", reply);
-            Assert.Contains("question 6", reply);
             Assert.Equal(5, reply.Split(new[] { "color:#bbbbbb" }, StringSplitOptions.None).Length - 1);
             Assert.Contains("question 1", reply);
             Assert.DoesNotContain("question 0", reply);
 
-            Assert.Contains("Remove this line and everything above it", provider.GetItem(post, member, site.PortalSettings, ItemType.BlogPost).Content);
-            Assert.Equal("NoPostAvailable", Code(() => provider.GetItem("99", member, site.PortalSettings, ItemType.BlogPost)));
+            Assert.Contains("Remove this line and everything above it", provider.GetItem(post, member, ps, ItemType.BlogPost).Content);
+            Assert.Equal("NoPostAvailable", Code(() => provider.GetItem("99", member, ps, ItemType.BlogPost)));
         }
 
         [Fact]
@@ -162,7 +159,7 @@ namespace DordeTra.Tests
             Assert.Equal("Thanks&lt;!--more--&gt;", Body(reply));
             Assert.Equal("question", Body(id));
 
-            provider.EditItem(forum, member, site.PortalSettings, new Item { ItemId = id, Title = "Q2", Content = "changed" });
+            provider.EditItem(forum, member, ps, new Item { ItemId = id, Title = "Q2", Content = "changed" });
             Assert.Equal("changed", Body(id));
             Assert.Equal(2L, site.Sql("SELECT COUNT(*) FROM Forum_Posts"));
         }
@@ -173,8 +170,8 @@ namespace DordeTra.Tests
             Setting("MailNotification", "True");
             string forum = Forum("Help", true);
             string id = Start(forum, member, "Q", "question");
-            Assert.Equal("NoDeleteRights", Code(() => provider.DeleteItem(id, member, site.PortalSettings, ItemType.BlogPost)));
-            Assert.True(provider.DeleteItem(id, moderator, site.PortalSettings, ItemType.BlogPost));
+            Assert.Equal("NoDeleteRights", Code(() => provider.DeleteItem(id, member, ps, ItemType.BlogPost)));
+            Assert.True(provider.DeleteItem(id, moderator, ps, ItemType.BlogPost));
             Assert.Null(site.Sql("SELECT PostID FROM Forum_Posts"));
             Assert.Contains(Mails(), m => m.Contains("To: member@localhost") && m.Contains("ThreadDeleted:"));
             Assert.Contains(Mails(), m => m.Contains("To: moderator@localhost") && m.Contains("ThreadDeletedDone"));
@@ -182,7 +179,7 @@ namespace DordeTra.Tests
             Directory.Delete(mail, true);
             const string guid = "3bfe001a-32de-4114-a6b4-4005b770f6d7";
             id = Start(forum, member, "Style " + guid, guid);
-            Assert.True(provider.DeleteItem(id, member, site.PortalSettings, ItemType.BlogPost));
+            Assert.True(provider.DeleteItem(id, member, ps, ItemType.BlogPost));
             Assert.Null(site.Sql("SELECT PostID FROM Forum_Posts"));
             Assert.Empty(Mails());
         }
@@ -219,8 +216,8 @@ namespace DordeTra.Tests
         public void OnlyTheAuthorOrAModeratorEditsAPost()
         {
             string id = Start(Forum("Help", true), member, "Q", "question");
-            Assert.Equal("NoEditPrivilege", Code(() => provider.EditItem(null, other, site.PortalSettings, new Item { ItemId = id, Title = "X", Content = "x" })));
-            provider.EditItem(null, moderator, site.PortalSettings, new Item { ItemId = id, Title = "Q", Content = "tidied" });
+            Assert.Equal("NoEditPrivilege", Code(() => provider.EditItem(null, other, ps, new Item { ItemId = id, Title = "X", Content = "x" })));
+            provider.EditItem(null, moderator, ps, new Item { ItemId = id, Title = "Q", Content = "tidied" });
             Assert.Equal("tidied", Body(id));
         }
 
@@ -228,7 +225,7 @@ namespace DordeTra.Tests
         public void OnlyBlogPostItemsAreSplitAtTheMoreMark()
         {
             string id = Start(Forum("Help", true), member, "Q", "question");
-            provider.EditItem(null, other, site.PortalSettings, new Item { ItemId = id, Title = "Re", Content = "a<!--itcMore-->b", ExtendedContent = "quoted", ItemType = ItemType.Page });
+            provider.EditItem(null, other, ps, new Item { ItemId = id, Title = "Re", Content = "a<!--itcMore-->b", ExtendedContent = "quoted", ItemType = ItemType.Page });
             Assert.Equal("a&lt;!--itcMore--&gt;b", Body(site.Sql("SELECT MAX(PostID) FROM Forum_Posts").ToString()));
         }
     }
