@@ -123,6 +123,9 @@ namespace DordeTra.Host
                 return;
             }
             context.Response.Write(Print(result));
+            // The page that a style-detection post set for the client to look at.
+            string installUrl = MetaPostServices.GetTempInstallUrl(provider.ProviderKey);
+            if (installUrl != null) context.Response.Write("InstallUrl: " + installUrl + "\n");
         }
 
         /// <summary>

@@ -46,7 +46,7 @@ namespace DotNetNuke.Entities.Modules
     public class ModuleController
     {
         private const string ModuleSql = "SELECT m.ModuleID, tm.TabID, tm.TabModuleID, m.PortalID, m.ModuleDefID, md.DesktopModuleID, tm.ModuleTitle, md.FriendlyName, t.TabPath, m.CreatedOnDate AS CreatedDate, "
-            + "(SELECT ';' || group_concat(r.RoleName, ';') || ';' FROM {databaseOwner}{objectQualifier}ModulePermission mp JOIN {databaseOwner}{objectQualifier}Roles r ON r.RoleID = mp.RoleID WHERE mp.ModuleID = m.ModuleID AND mp.PermissionKey = 'EDIT') AS AuthorizedEditRoles "
+            + "(SELECT COALESCE(';' || group_concat(r.RoleName, ';') || ';', '') FROM {databaseOwner}{objectQualifier}ModulePermission mp JOIN {databaseOwner}{objectQualifier}Roles r ON r.RoleID = mp.RoleID WHERE mp.ModuleID = m.ModuleID AND mp.PermissionKey = 'EDIT') AS AuthorizedEditRoles "
             + ", (SELECT mc.ControlSrc FROM {databaseOwner}{objectQualifier}ModuleControls mc WHERE mc.ModuleDefID = m.ModuleDefID AND IFNULL(mc.ControlKey, '') = '') AS ControlSrc "
             + "FROM {databaseOwner}{objectQualifier}Modules m JOIN {databaseOwner}{objectQualifier}TabModules tm ON tm.ModuleID = m.ModuleID "
             + "JOIN {databaseOwner}{objectQualifier}Tabs t ON t.TabID = tm.TabID JOIN {databaseOwner}{objectQualifier}ModuleDefinitions md ON md.ModuleDefID = m.ModuleDefID "
