@@ -304,7 +304,6 @@ Partial Public Class HandoutSettings
 
                 BindModules()
                 BindCategoryMode()
-                BindCategories()
 
                 BindOptions()
 
@@ -322,6 +321,7 @@ Partial Public Class HandoutSettings
                         drpModuleID.SelectedValue = Settings("NewsHandoutTabID").ToString() & "-" & Settings("NewsHandoutModuleID").ToString()
                     End If
                 End If
+                BindCategories()
 
                 If (Settings.Contains("NewsHandoutUserID")) Then
                     ' A stored Null.NullInteger means no default author. Those values are
@@ -512,12 +512,12 @@ Partial Public Class HandoutSettings
             ' Nothing at all is saved when no news module is listed. The author, categories,
             ' roles and PDF options all sit inside this check.
             If (drpModuleID.Items.Count > 0) Then
-                Dim moduleID As String = drpModuleID.SelectedValue
+                Dim sourceModule As String = drpModuleID.SelectedValue
 
                 ' The value is "TabID-ModuleID", as built in BindModules. "52-417" splits into
                 ' tab 52 and module 417. Any other shape saves neither ID and leaves the
                 ' previous pair in place.
-                Dim split() As String = moduleID.Split(Convert.ToChar("-"))
+                Dim split() As String = sourceModule.Split(Convert.ToChar("-"))
                 If (split.Length = 2) Then
                     ' The source tab and module are stored as tab-module settings. Every other
                     ' value in this method is stored as a module setting.

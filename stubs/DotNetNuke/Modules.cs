@@ -30,6 +30,7 @@ namespace DotNetNuke.Entities.Modules
         /// The names of the roles with the module's EDIT permission, ';'-joined.
         /// </summary>
         public string AuthorizedEditRoles;
+        public bool IsDeleted;
     }
 
     public class DesktopModuleInfo
@@ -112,6 +113,19 @@ namespace DotNetNuke.Entities.Modules
                 + "INSERT INTO {databaseOwner}{objectQualifier}TabModuleSettings (TabModuleID, SettingName, SettingValue) VALUES (@p0, @p1, @p2)", tabModuleId, settingName, settingValue).Close();
         }
 
+        /// <summary>
+        /// The modules on the page, by module id.
+        /// </summary>
+        public Dictionary<int, ModuleInfo> GetTabModules(int tabId)
+        {
+            Dictionary<int, ModuleInfo> modules = new Dictionary<int, ModuleInfo>();
+            foreach (ModuleInfo module in CBO.FillCollection<ModuleInfo>(DataProvider.Instance().Query(ModuleSql + "tm.TabID = @p0 ORDER BY tm.TabModuleID", tabId)))
+            {
+                modules[module.ModuleID] = module;
+            }
+            return modules;
+        }
+
         private static Hashtable ReadSettings(string sql, int id)
         {
             Hashtable settings = new Hashtable();
@@ -135,6 +149,106 @@ namespace DotNetNuke.Entities.Modules
         public DesktopModuleInfo GetDesktopModule(int desktopModuleId)
         {
             return CBO.FillObject<DesktopModuleInfo>(DataProvider.Instance().Query("SELECT * FROM {databaseOwner}{objectQualifier}DesktopModules WHERE DesktopModuleID = @p0", desktopModuleId));
+        }
+
+        public DesktopModuleInfo GetDesktopModuleByModuleName(string moduleName)
+        {
+            return CBO.FillObject<DesktopModuleInfo>(DataProvider.Instance().Query("SELECT * FROM {databaseOwner}{objectQualifier}DesktopModules WHERE ModuleName = @p0", moduleName));
+        }
+    }
+
+    /// <summary>
+    /// One of a module definition's controls (ControlKey "Settings": its module-settings control).
+    /// </summary>
+    public class ModuleControlInfo
+    {
+        public int ModuleControlID;
+        public int ModuleDefID;
+        public string ControlKey;
+        public string ControlSrc;
+    }
+
+    public class ModuleControlController
+    {
+        public static ModuleControlInfo GetModuleControlByControlKey(string controlKey, int moduleDefID)
+        {
+            return CBO.FillObject<ModuleControlInfo>(DataProvider.Instance().Query("SELECT * FROM {databaseOwner}{objectQualifier}ModuleControls WHERE ControlKey = @p0 AND ModuleDefID = @p1", controlKey, moduleDefID));
+        }
+    }
+
+    /// <summary>
+    /// A module's user control: the page that loads it sets ModuleConfiguration, the module it
+    /// shows; the current portal is the request's (HttpContext.Current.Items["PortalSettings"]).
+    /// </summary>
+    public class PortalModuleBase : System.Web.UI.UserControl
+    {
+        private Hashtable _settings;
+        private string _localResourceFile;
+
+        public ModuleInfo ModuleConfiguration { get; set; }
+
+        public int ModuleId
+        {
+            get { return ModuleConfiguration.ModuleID; }
+        }
+
+        public int TabModuleId
+        {
+            get { return ModuleConfiguration.TabModuleID; }
+        }
+
+        public int PortalId
+        {
+            get { return PortalSettings.PortalId; }
+        }
+
+        public DotNetNuke.Entities.Portals.PortalSettings PortalSettings
+        {
+            get { return (DotNetNuke.Entities.Portals.PortalSettings)System.Web.HttpContext.Current.Items["PortalSettings"]; }
+        }
+
+        /// <summary>
+        /// The module settings, with the tab-module settings over them; read once.
+        /// </summary>
+        public Hashtable Settings
+        {
+            get
+            {
+                if (_settings == null)
+                {
+                    ModuleController controller = new ModuleController();
+                    _settings = controller.GetModuleSettings(ModuleId);
+                    foreach (DictionaryEntry setting in controller.GetTabModuleSettings(TabModuleId))
+                    {
+                        _settings[setting.Key] = setting.Value;
+                    }
+                }
+                return _settings;
+            }
+        }
+
+        /// <summary>
+        /// By default App_LocalResources/(the control's file name) beside the control's file.
+        /// </summary>
+        public string LocalResourceFile
+        {
+            get { return _localResourceFile ?? TemplateSourceDirectory + "/App_LocalResources/" + System.IO.Path.GetFileName(AppRelativeVirtualPath); }
+            set { _localResourceFile = value; }
+        }
+    }
+
+    /// <summary>
+    /// A module-settings control: the module-settings page calls LoadSettings on each load and
+    /// UpdateSettings when Update is pressed.
+    /// </summary>
+    public class ModuleSettingsBase : PortalModuleBase
+    {
+        public virtual void LoadSettings()
+        {
+        }
+
+        public virtual void UpdateSettings()
+        {
         }
     }
 }

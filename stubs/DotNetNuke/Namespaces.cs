@@ -6,3 +6,4 @@ namespace DotNetNuke.Entities.Modules.Actions { internal class NamespaceMarker {
 namespace DotNetNuke.Entities.Content.Common { internal class NamespaceMarker { } }
 namespace DotNetNuke.Security.Membership { internal class NamespaceMarker { } }
 namespace DotNetNuke.Services.Tokens { internal class NamespaceMarker { } }
+namespace DotNetNuke.Services.FileSystem { internal class NamespaceMarker { } }
