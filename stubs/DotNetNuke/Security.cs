@@ -1,8 +1,11 @@
-// Stand-in for DotNetNuke's security helpers (DNN, the host program, is not in this project).
+// Stand-in for DotNetNuke's security helpers (DNN, the host program, is not in this project): input
+// filtering, and the current user kept in the request.
 using System;
 using System.Text.RegularExpressions;
+using System.Web;
 
 using DotNetNuke.Common.Utilities;
+using DotNetNuke.Entities.Users;
 
 namespace DotNetNuke.Security
 {
@@ -27,6 +30,22 @@ namespace DotNetNuke.Security
             if ((filterType & FilterFlag.NoMarkup) != 0)
                 userInput = HtmlUtils.StripTags(userInput, false);
             return userInput;
+        }
+
+        /// <summary>
+        /// Whether the current user (HttpContext.Current.Items["UserInfo"], as the page sets it) is
+        /// in one of the ';'-joined roles; a superuser is in every role.
+        /// </summary>
+        public static bool IsInRoles(string roles)
+        {
+            UserInfo user = HttpContext.Current.Items["UserInfo"] as UserInfo;
+            if (user == null) return false;
+            if (user.IsSuperUser) return true;
+            foreach (string role in (roles ?? string.Empty).Split(';'))
+            {
+                if (role.Length > 0 && user.IsInRole(role)) return true;
+            }
+            return false;
         }
     }
 }
