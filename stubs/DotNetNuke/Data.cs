@@ -54,6 +54,8 @@ namespace DotNetNuke.Data
         /// </summary>
         private SqliteConnection Open()
         {
+            // Journal Mode=Default keeps the database's WAL mode, which Mono would otherwise reset on
+            // every open; a reader then does not block another connection's writes.
             SqliteConnection connection = new SqliteConnection(ConnectionString + ";Journal Mode=Default");
             connection.Open();
             using (SqliteCommand command = new SqliteCommand("PRAGMA busy_timeout = 5000", connection))

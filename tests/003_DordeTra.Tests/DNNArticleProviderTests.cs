@@ -118,7 +118,6 @@ namespace DordeTra.Tests
             Setting("IsSendEmail", "true");
             Setting("Email", "chief@localhost");
 
-            System.Web.HttpContext.Current = null; // outside a hosted site, SmtpClient reads no configuration while a request is set
             string id = Post(editor, "Hello", "world");
             Assert.Equal(new[] { "1 News" }, provider.GetItem(id, editor, site.PortalSettings, ItemType.Post).Categories);
             string mail = File.ReadAllText(Assert.Single(Directory.GetFiles(folder)));
