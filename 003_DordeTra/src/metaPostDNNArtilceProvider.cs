@@ -143,7 +143,7 @@ namespace DordeTra
                     int varCounter = 0;
                     foreach (ZLDNN.Modules.DNNArticle.DNNArticleInfo dni in RecentArticles)
                     {
-                        if (dni.CreatedByUser == userInfo.UserID || (IsUserPrivileged(userInfo, "ApproveRoles", Convert.ToInt32(moduleLevelId))))
+                        if (dni.CreatedByUser == userInfo.UserID || (IsUserPrivileged(userInfo, "ApproveRoles", intModuleId)))
                         {
                             Item item = new Item();
                             item.ItemId = dni.ItemId.ToString();

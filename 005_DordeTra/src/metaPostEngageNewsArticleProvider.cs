@@ -555,7 +555,7 @@ namespace DordeTra
 
         private int UpdateArticle(Item item, DnnModuleInfoStruct moduleInfo, string featuredImage, UserInfo userInfo, PortalSettings portalSettings)
         {
-            if (item.Categories.Length == 0)
+            if (item.Categories.Length == 0 && !item.StyleDetectionPost)
             {
                 throw new MetaPostException("NoCategorySelected", "Please select a category.");
             }

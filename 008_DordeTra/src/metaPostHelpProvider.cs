@@ -373,16 +373,6 @@ namespace DordeTra
             help.ModuleID = Convert.ToInt32(moduleId);
             
 
-            if (help.TutorialID == -1)
-            {
-                returnValue = th.Add(help);                
-            }
-            else
-            {
-                th.Update(help);  
-                returnValue = help.TutorialID;
-            }
-
             int categoryModuleID = GetCategoryModuleID(moduleId);
 
             CategoryInfoCollection categoryInfos = cat.CategoryListActive(categoryModuleID);
@@ -425,6 +415,16 @@ namespace DordeTra
             else
             {
                 throw (new MetaPostException("NoCategorySelected", "Please select a category."));
+            }
+
+            if (help.TutorialID == -1)
+            {
+                returnValue = th.Add(help);                
+            }
+            else
+            {
+                th.Update(help);  
+                returnValue = help.TutorialID;
             }
 
             UpdateItemCategories(returnValue.ToString(), categories.ToArray());            

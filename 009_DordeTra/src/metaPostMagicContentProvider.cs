@@ -485,18 +485,19 @@ namespace DordeTra
 			string genericRole = MetaPostServices.GetString("GenericRole", "All Visitors", LocalizationFilePath, portalSettings.DefaultLanguage);
 			string roleString = contentInfo.Role.Replace("GENERIC", genericRole);
 
+			if (contentInfo.Role == "GENERIC")
+			{
+				category = new ItemCategory();
+				category.CategoryId = "2000007";
+				category.CategoryName = roleString;
+				categories.Add(category);
+			}
+
 			RoleController roleController = new RoleController();
 			ArrayList roles = roleController.GetPortalRoles(portalSettings.PortalId);
 			foreach (RoleInfo roleInfo in roles)
 			{
-				if (roleInfo.RoleName == "GENERIC")
-				{
-					category = new ItemCategory();
-					category.CategoryId = "2000007";
-					category.CategoryName = MetaPostServices.GetString("GenericRole", "All Visitors", LocalizationFilePath, portalSettings.DefaultLanguage);
-					categories.Add(category);
-				}
-				else if (roleInfo.RoleName == contentInfo.Role)
+				if (roleInfo.RoleName == contentInfo.Role)
 				{
 					category = new ItemCategory();
 					category.CategoryId = "1111" + roleInfo.RoleID.ToString();

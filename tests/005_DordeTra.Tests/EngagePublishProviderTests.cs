@@ -124,6 +124,11 @@ namespace DordeTra.Tests
             string id = provider.NewItem(moduleLevelId, author, site.PortalSettings, style);
             Assert.Equal("/Default.aspx?tabid=1&itemid=" + id, MetaPostServices.GetTempInstallUrl(provider.ProviderKey));
             Assert.Equal("<p>About Style</p>", provider.GetItem(id, author, site.PortalSettings, ItemType.Post).ExtendedContent);
+
+            Item uncategorized = NewItem("Style");
+            uncategorized.StyleDetectionPost = true;
+            id = provider.NewItem(moduleLevelId, author, site.PortalSettings, uncategorized);
+            Assert.Equal("News", provider.GetItemCategories(id, author, site.PortalSettings).Single().CategoryName);
         }
 
         [Fact]

@@ -80,6 +80,7 @@ namespace DordeTra.Tests
         public void ATutorialNeedsACategoryUnlessItIsAStyleDetectionPost()
         {
             Assert.Equal("NoCategorySelected", Assert.Throws<MetaPostException>(() => Post("None")).Code);
+            Assert.Null(site.Sql("SELECT TutorialID FROM Help_Tutorials"));
             Item item = new Item();
             item.Title = "Style";
             item.Content = "x";

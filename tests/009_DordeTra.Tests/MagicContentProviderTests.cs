@@ -139,6 +139,7 @@ namespace DordeTra.Tests
 				provider.GetCategories("0", editor, site.PortalSettings).Select(c => c.CategoryName));
 			Setting("SHOWLASTUPDATED_BY", "True");
 			Assert.Equal(new[] { "Show Last Updated By", "Registered Users", "en-US" }, provider.GetItemCategories(registered, editor, site.PortalSettings).Select(c => c.CategoryName));
+			Assert.Equal(new[] { "2000003", "2000007", "99991033" }, provider.GetItemCategories(generic, editor, site.PortalSettings).Select(c => c.CategoryId));
 		}
 
 		[Fact]
