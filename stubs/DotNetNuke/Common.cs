@@ -33,12 +33,12 @@ namespace DotNetNuke.Common
             {
                 if (!string.IsNullOrEmpty(parameter)) url += "&" + parameter;
             }
-            return url + LanguageParameter();
+            return url.Contains("&language=") ? url : url + LanguageParameter();
         }
 
         /// <summary>
-        /// With more than one locale enabled, DNN's URLs also name the page's language: the current
-        /// culture's, else the current portal's default.
+        /// With more than one locale enabled, DNN's URLs also name the page's language, where the
+        /// caller named none: the current culture's, else the current portal's default.
         /// </summary>
         private static string LanguageParameter()
         {

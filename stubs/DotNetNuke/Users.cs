@@ -3,6 +3,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Web;
 
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Data;
@@ -47,7 +48,17 @@ namespace DotNetNuke.Entities.Users
 
         public static UserInfo GetUserByName(int portalId, string username)
         {
-            return Load(CBO.FillObject<UserInfo>(DataProvider.Instance().Query(UserSql + "u.Username = @p1", portalId, username)));
+            return Load(CBO.FillObject<UserInfo>(DataProvider.Instance().Query(UserSql + "u.Username = @p1 COLLATE NOCASE", portalId, username)));
+        }
+
+        /// <summary>
+        /// The request's user (HttpContext.Current.Items["UserInfo"], as the host sets it), else an
+        /// anonymous one.
+        /// </summary>
+        public static UserInfo GetCurrentUserInfo()
+        {
+            UserInfo user = HttpContext.Current == null ? null : HttpContext.Current.Items["UserInfo"] as UserInfo;
+            return user ?? new UserInfo();
         }
 
         private static UserInfo Load(UserInfo user)

@@ -4,6 +4,7 @@ using System;
 
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Data;
+using DotNetNuke.Entities.Users;
 
 namespace DotNetNuke.Modules.Html
 {
@@ -29,15 +30,18 @@ namespace DotNetNuke.Modules.Html
         }
 
         /// <summary>
-        /// An unpublished text updates its version in place; a published one (or one with no
-        /// version yet) becomes a new version, keeping at most maxVersions of the module's.
+        /// Saved by the current user: over a stored version that is not yet published in place;
+        /// else (published, or no version yet) as a new version, keeping at most maxVersions of the
+        /// module's.
         /// </summary>
         public void UpdateHtmlText(HtmlTextInfo info, int maxVersions)
         {
-            if (info.IsPublished || info.ItemID == Null.NullInteger)
-                DataProvider.Instance().ExecuteNonQuery("AddHtmlText", info.ModuleID, info.Content, info.StateID, info.IsPublished, info.CreatedByUserID, maxVersions);
+            HtmlTextInfo stored = GetHtmlText(info.ModuleID, info.ItemID);
+            int userId = UserController.GetCurrentUserInfo().UserID;
+            if (stored == null || stored.IsPublished)
+                DataProvider.Instance().ExecuteNonQuery("AddHtmlText", info.ModuleID, info.Content, info.StateID, info.IsPublished, userId, maxVersions);
             else
-                DataProvider.Instance().ExecuteNonQuery("UpdateHtmlText", info.ItemID, info.Content, info.StateID, info.IsPublished, info.CreatedByUserID);
+                DataProvider.Instance().ExecuteNonQuery("UpdateHtmlText", info.ItemID, info.Content, info.StateID, info.IsPublished, userId);
         }
     }
 }

@@ -72,6 +72,10 @@ namespace DordeTra.Tests
             Assert.Equal("&lt;b&gt;A &amp; B&lt;/b&gt;", Newest("Content"));
             Assert.Equal(2, Newest("StateID"));
             Assert.Equal("Hello", Get().Title);
+            // The published version stays; a second draft is saved over the first.
+            Assert.Equal(true, site.Sql("SELECT IsPublished FROM HtmlText WHERE Version = 1"));
+            provider.EditItem("0", editor, site.PortalSettings, Post("Hello", "again", false));
+            Assert.Equal(2, Newest("Version"));
             Assert.Equal("/Default.aspx?tabid=1", MetaPostServices.GetTempInstallUrl(provider.ProviderKey));
         }
 
