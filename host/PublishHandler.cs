@@ -62,6 +62,8 @@ namespace DordeTra.Host
             context.Items["PortalSettings"] = portalSettings;
             UserInfo user = UserController.GetUserByName(0, request["user"]);
             if (user == null) throw new HttpException(403, "No user " + request["user"]);
+            context.Items["UserInfo"] = user;
+            MetaPostServices.SetTempInstallUrl(provider.ProviderKey, null);
             string moduleLevelId = request["moduleLevelId"];
             string itemId = request["itemId"];
             ItemType itemType = request["itemType"] == null ? ItemType.Post : (ItemType)Enum.Parse(typeof(ItemType), request["itemType"]);
@@ -123,7 +125,7 @@ namespace DordeTra.Host
                 return;
             }
             context.Response.Write(Print(result));
-            // The page that a style-detection post set for the client to look at.
+            // The page that this call kept for the client to look at.
             string installUrl = MetaPostServices.GetTempInstallUrl(provider.ProviderKey);
             if (installUrl != null) context.Response.Write("InstallUrl: " + installUrl + "\n");
         }
