@@ -2,7 +2,6 @@
 // filtering, and the current user kept in the request.
 using System;
 using System.Text.RegularExpressions;
-using System.Web;
 
 using DotNetNuke.Common.Utilities;
 using DotNetNuke.Entities.Users;
@@ -33,13 +32,12 @@ namespace DotNetNuke.Security
         }
 
         /// <summary>
-        /// Whether the current user (HttpContext.Current.Items["UserInfo"], as the page sets it) is
-        /// in one of the ';'-joined roles; a superuser is in every role.
+        /// Whether the current user (as the page sets it) is in one of the ';'-joined roles; a
+        /// superuser is in every role.
         /// </summary>
         public static bool IsInRoles(string roles)
         {
-            UserInfo user = HttpContext.Current.Items["UserInfo"] as UserInfo;
-            if (user == null) return false;
+            UserInfo user = UserController.GetCurrentUserInfo();
             if (user.IsSuperUser) return true;
             foreach (string role in (roles ?? string.Empty).Split(';'))
             {

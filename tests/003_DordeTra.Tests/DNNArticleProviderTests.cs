@@ -75,7 +75,7 @@ namespace DordeTra.Tests
             Assert.Equal("Mine", Assert.Single(provider.GetRecentItems(tabModuleId, editor, site.PortalSettings, 10, RecentItemsRequestType.PostsOnly, provider.ProviderKey)).Title);
             Assert.Equal(2, provider.GetRecentItems(tabModuleId, approver, site.PortalSettings, 10, RecentItemsRequestType.PostsOnly, provider.ProviderKey).Length);
 
-            // The same module on a second page: its tab-module id is not the module id.
+            // The same module placed a second time: its tab-module id is not the module id.
             site.Sql("INSERT INTO TabModules (TabID, ModuleID, ModuleTitle) VALUES (1, @p0, 'Articles')", moduleId);
             string secondPage = site.Sql("SELECT MAX(TabModuleID) FROM TabModules").ToString();
             Assert.Equal(2, provider.GetRecentItems(secondPage, approver, site.PortalSettings, 10, RecentItemsRequestType.PostsOnly, provider.ProviderKey).Length);
