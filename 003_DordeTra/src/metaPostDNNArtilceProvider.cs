@@ -308,6 +308,7 @@ namespace DordeTra
             ExtractSummaryFromExtendedContent(ref item);
             if (item.ItemType == ItemType.Post)
             {
+                AuthorizeArticle((string)item.ItemId, item.ItemType, null, userInfo, portalSettings);
                 UpdateArticle(item, Convert.ToInt32(strModuleId), userInfo, portalSettings.Email);
             }
             else
@@ -316,6 +317,7 @@ namespace DordeTra
                 {
                     throw new MetaPostException("PageParentRequired", "A page parent is required.  In Windows Live Writer, the Page Parent dropdown appears in the bottom left part of the screen.");
                 }
+                AuthorizeArticle((string)item.ItemId, item.ItemType, item.ParentId, userInfo, portalSettings);
                 UpdatePage(item);
             }
             if (item.ItemType == ItemType.Post)
@@ -331,7 +333,7 @@ namespace DordeTra
         }
         public bool DeleteItem(string itemId, UserInfo userInfo, PortalSettings portalSettings, ItemType itemType)
         {
-            
+            AuthorizeArticle(itemId, itemType, "0", userInfo, portalSettings);
 
             if (itemType == ItemType.Post)
             {
@@ -455,6 +457,26 @@ namespace DordeTra
             
             return moduleId.ToString();
         }
+        /// <summary>
+        /// Throws unless the user may work with the article (for a page, the page's article, or the
+        /// parent of a page not stored yet): it is in one of the user's modules, and the user wrote it
+        /// or approves there, as the recent articles list it.
+        /// </summary>
+        private void AuthorizeArticle(string itemId, ItemType itemType, string parentId, UserInfo userInfo, PortalSettings portalSettings)
+        {
+            if (itemType != ItemType.Post)
+            {
+                ZLDNN.Modules.DNNArticle.DNNArticlePageInfo page = new ZLDNN.Modules.DNNArticle.DNNArticlePageController().GetDNNArticlePage(Convert.ToInt32(itemId));
+                itemId = (page == null) ? parentId : page.ArticleID.ToString();
+            }
+            string strModuleId = GetModuleIdFromItemId(itemId, portalSettings.PortalId);
+            MetaPostServices.AuthorizeUser(AuthorizationType.PermissionToEdit, strModuleId, GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
+            ZLDNN.Modules.DNNArticle.DNNArticleInfo a = new ZLDNN.Modules.DNNArticle.DNNArticleController().GetDNNArticle(Convert.ToInt32(strModuleId), Convert.ToInt32(itemId));
+            if (a.CreatedByUser != userInfo.UserID && !IsUserPrivileged(userInfo, "ApproveRoles", Convert.ToInt32(strModuleId)))
+            {
+                throw new MetaPostException("NotAuthorized", "The user is not authorized to work with this article.");
+            }
+        }
         private int UpdateArticle(Item item, int moduleId, UserInfo userInfo, string email)
         {
             ZLDNN.Modules.DNNArticle.DNNArticleController controller = new ZLDNN.Modules.DNNArticle.DNNArticleController();
@@ -486,7 +508,7 @@ namespace DordeTra
             dnnArticleInfo.Tags = item.Keywords ;
 
             dnnArticleInfo.UpdateDate= DateTime.Now;
-            dnnArticleInfo.Clicks = 0;
+            if (dnnArticleInfo.ItemId == -1) dnnArticleInfo.Clicks = 0;
             dnnArticleInfo.IsApproved= IsApprove(userInfo, moduleId);
             dnnArticleInfo.ModuleId= Convert.ToInt32(moduleId);
              

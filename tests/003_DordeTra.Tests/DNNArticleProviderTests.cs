@@ -164,6 +164,17 @@ namespace DordeTra.Tests
             Assert.True(provider.EditItem(tabModuleId, editor, site.PortalSettings, page));
             Assert.Equal("changed", provider.GetItem(pageId, editor, site.PortalSettings, ItemType.Page).Content);
 
+            // Only the author (or an approver) in one of the user's modules edits or deletes them.
+            UserInfo reader = site.AddUser("reader"), other = site.AddUser("other", "Editors");
+            foreach (UserInfo user in new[] { reader, other })
+            {
+                Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.EditItem(tabModuleId, user, site.PortalSettings, item)).Code);
+                Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.EditItem(tabModuleId, user, site.PortalSettings, page)).Code);
+                Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.DeleteItem(pageId, user, site.PortalSettings, ItemType.Page)).Code);
+                Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.DeleteItem(id, user, site.PortalSettings, ItemType.Post)).Code);
+            }
+            Assert.Equal("changed", provider.GetItem(pageId, editor, site.PortalSettings, ItemType.Page).Content);
+
             Assert.True(provider.DeleteItem(pageId, editor, site.PortalSettings, ItemType.Page));
             Assert.Null(site.Sql("SELECT ItemID FROM DNNArticlePage"));
             Assert.True(provider.DeleteItem(id, editor, site.PortalSettings, ItemType.Post));
