@@ -205,7 +205,7 @@ namespace DordeTra
 			ContentController cc = new ContentController();
 			ContentInfo contentInfo = null;
 			contentInfo = cc.GetContentByID(Convert.ToInt32(item.ItemId));
-
+			MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, contentInfo.ModuleId.ToString(), MetaPostServices.GetModulesForUser(ProviderKey, userInfo.UserID, portalSettings.PortalId));
 
 			ModuleController modc = new ModuleController();
 
@@ -245,6 +245,7 @@ namespace DordeTra
 			{
 				try
 				{
+					MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, item.StyleId, MetaPostServices.GetModulesForUser(ProviderKey, userInfo.UserID, portalSettings.PortalId));
 					ModuleController modc = new ModuleController();
 					ContentInfo contentInfo = null;
 
@@ -261,7 +262,7 @@ namespace DordeTra
 					}
 
 					// update the content
-					UpdateContentAndTitle(contentInfo, item.Title, item.Content, ref portalSettings);
+					UpdateContentAndTitle(contentInfo, item.Title, HttpUtility.HtmlEncode(item.Content), ref portalSettings);
 					SetTempInstallUrl(contentInfo, modc);
 					itemId = contentInfo.ItemId.ToString();
 				}
@@ -304,7 +305,8 @@ namespace DordeTra
 			}
 			if (!string.IsNullOrEmpty(styleId))
 			{
-
+				ContentInfo styledContent = new ContentController().GetContentByID(Convert.ToInt32(itemId));
+				MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, (styledContent == null) ? null : styledContent.ModuleId.ToString(), MetaPostServices.GetModulesForUser(ProviderKey, userInfo.UserID, portalSettings.PortalId));
 				try
 				{
 					ContentController cc = new ContentController();
@@ -405,11 +407,11 @@ namespace DordeTra
 			foreach (RoleInfo roleInfo in roles)
 			{
 				roleCategory = new ItemCategoryInfo();
-				roleCategory.CategoryId = 1111 + roleInfo.RoleID;
+				roleCategory.CategoryId = Convert.ToInt32("1111" + roleInfo.RoleID.ToString());
 				roleCategory.CategoryName = roleInfo.RoleName;
 				roleCategory.Description = roleCategory.CategoryName;
-				roleCategory.HtmlUrl = "http://www.blog-categories.example/" + info.CategoryId.ToString();
-				roleCategory.RssUrl = "http://www.blog-categories.example/" + info.CategoryId.ToString();
+				roleCategory.HtmlUrl = "http://www.blog-categories.example/" + roleCategory.CategoryId.ToString();
+				roleCategory.RssUrl = "http://www.blog-categories.example/" + roleCategory.CategoryId.ToString();
 				roleCategory.ParentId = 2000005;
 				itemCategories[categoryIndex] = roleCategory;
 				categoryIndex++;
@@ -421,11 +423,11 @@ namespace DordeTra
 				Locale locale2 = enabledLocales[locale];
 				localeCategory = new ItemCategoryInfo();
 				CultureInfo cultureInfo = CultureInfo.CreateSpecificCulture(locale2.Code);
-				localeCategory.CategoryId = 9999 + cultureInfo.LCID;
+				localeCategory.CategoryId = Convert.ToInt32("9999" + cultureInfo.LCID);
 				localeCategory.CategoryName = locale2.Code;
 				localeCategory.Description = localeCategory.CategoryName;
-				localeCategory.HtmlUrl = "http://www.blog-categories.example/" + info.CategoryId.ToString();
-				localeCategory.RssUrl = "http://www.blog-categories.example/" + info.CategoryId.ToString();
+				localeCategory.HtmlUrl = "http://www.blog-categories.example/" + localeCategory.CategoryId.ToString();
+				localeCategory.RssUrl = "http://www.blog-categories.example/" + localeCategory.CategoryId.ToString();
 				localeCategory.ParentId = 2000006;
 				itemCategories[categoryIndex] = localeCategory;
 				categoryIndex++;
@@ -538,6 +540,10 @@ namespace DordeTra
 				{
 					contentInfo = contentInfo2;
 				}
+			}
+			if (contentInfo.Locale == null)
+			{
+				throw new MetaPostException("NoPostAvailable", "This module has no content for all visitors in the portal's language to detect the style with.");
 			}
 
 			return contentInfo;

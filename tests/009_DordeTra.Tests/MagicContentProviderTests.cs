@@ -125,6 +125,29 @@ namespace DordeTra.Tests
 		}
 
 		[Fact]
+		public void OnlyAUserWhoMayEditTheModuleWritesItsContent()
+		{
+			UserInfo reader = site.AddUser("reader");
+			Item item = new Item();
+			item.ItemId = generic;
+			item.StyleDetectionPost = true;
+			item.StyleId = moduleId.ToString();
+			item.Title = "Style";
+			item.Content = "<p>style</p>";
+			Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.EditItem("0", reader, site.PortalSettings, item)).Code);
+			Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.NewItem("0", reader, site.PortalSettings, item)).Code);
+			Assert.Equal("<p>Hello</p>", StoredContent(generic));
+
+			// With a style post of its own kept, the editor's delete of another module's content.
+			int other = MetaPostServices.GetModuleIdByTabModuleId(site.AddModule("pnc: Content", 1, "Other", "Writers"));
+			site.Sql("INSERT INTO pnc_Content (ModuleID, Locale, Role, Content) VALUES (@p0, 'en-US', 'GENERIC', 'theirs')", other);
+			string theirs = site.Sql("SELECT MAX(ItemID) FROM pnc_Content").ToString();
+			provider.NewItem("0", editor, site.PortalSettings, item);
+			Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.DeleteItem(theirs, editor, site.PortalSettings, ItemType.Post)).Code);
+			Assert.Equal("theirs", StoredContent(theirs));
+		}
+
+		[Fact]
 		public void RefusesAPlainNewItemAndAPlainDelete()
 		{
 			Assert.Equal("AddNotImplemented", Assert.Throws<MetaPostException>(() => provider.NewItem("0", editor, site.PortalSettings, new Item())).Code);
