@@ -129,9 +129,16 @@ namespace DordeTra.Tests
         }
 
         [Fact]
-        public void RefusesAnotherPortal()
+        public void RefusesAnotherPortalAndAModuleTheUserMayNotEdit()
         {
             Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.NewItem("1", editor, site.PortalSettings, Post("x", "x", true))).Code);
+            UserInfo reader = site.AddUser("reader");
+            Item post = Post("x", "x", true);
+            Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.EditItem("0", reader, site.PortalSettings, post)).Code);
+            post.StyleDetectionPost = true;
+            Assert.Equal("NotAuthorized", Assert.Throws<MetaPostException>(() => provider.NewItem("0", reader, site.PortalSettings, post)).Code);
+            Assert.Equal("Welcome", Get().Title);
+            Assert.Equal(1L, site.Sql("SELECT COUNT(*) FROM HtmlText"));
         }
     }
 }

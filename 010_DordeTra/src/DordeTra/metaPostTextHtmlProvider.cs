@@ -161,6 +161,7 @@ namespace DordeTra
 
 			if (item.StyleDetectionPost == true)
 			{
+				MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, item.StyleId, MetaPostServices.GetModulesForUser(this.ProviderKey, userInfo.UserID, portalSettings.PortalId));
 				try
 				{
 					ProviderStructs.HtmlInfoStruct returningItem = this.GetHtmlText(Convert.ToInt32(item.StyleId));
@@ -201,6 +202,7 @@ namespace DordeTra
 				}
 				catch
 				{
+					throw;
 				}
 			}
 			else
@@ -216,6 +218,7 @@ namespace DordeTra
 		public bool EditItem(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings, Item item)
 		{
 			MetaPostServices.AuthorizeUser(AuthorizationType.UserName, portalSettings.PortalId.ToString(), this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
+			MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, Convert.ToString(item.ItemId), MetaPostServices.GetModulesForUser(this.ProviderKey, userInfo.UserID, portalSettings.PortalId));
 
 			// Get a list of images used in the item and remove the special token
 			List<string> tInfo = MetaPostServices.GetImageListFromItem(ref item);
@@ -275,6 +278,7 @@ namespace DordeTra
 				}
 				catch
 				{
+					return false;
 				}
 			}
 			else
