@@ -352,7 +352,7 @@ namespace DordeTra
             object[] pValues = new object[] { itemId.ToString() };            
             string qualifiedProcedureName = "itcmetapost_help_get_moduleid_by_itemid";
             
-            value = (int)DataProvider.Instance().ExecuteScalar(qualifiedProcedureName, pValues);            
+            value = Convert.ToInt32(DataProvider.Instance().ExecuteScalar(qualifiedProcedureName, pValues));            
 
             return value.ToString();
         }
@@ -456,7 +456,7 @@ namespace DordeTra
 
                 using (IDataReader dr = DataProvider.Instance().ExecuteSQL(strQuery))
                 {
-                    if (dr.Read())
+                    if (dr.Read() && !dr.IsDBNull(dr.GetOrdinal("ModuleID")))
                     {
                         returnValue = dr.GetInt32(dr.GetOrdinal("ModuleID"));                            
                     }
