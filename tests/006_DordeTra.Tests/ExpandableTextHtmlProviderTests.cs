@@ -73,6 +73,10 @@ namespace DordeTra.Tests
             Assert.Equal("<p>Question & more</p>", item.Content);
             Assert.Equal("Faq", item.ParentId);
             Assert.Equal("3", item.PageOrder);
+            // A second item of the same title answers its own id.
+            string again = Post("Question", moduleId.ToString(), "4");
+            Assert.NotEqual(id, again);
+            Assert.Equal("4", Get(again, ItemType.Page).PageOrder);
             Item style = Get(moduleId, ItemType.Style);
             Assert.Equal("Faq", style.Title);
             Assert.Equal("<h1>Head</h1>", style.Content);
@@ -93,6 +97,11 @@ namespace DordeTra.Tests
             Item restored = Get(moduleId, ItemType.Style);
             Assert.Equal("Faq", restored.Title);
             Assert.Equal("<h1>Head</h1>", restored.Content);
+
+            // The module taken off its page in between: the restore fails and says so.
+            provider.NewItem("0", editor, site.PortalSettings, post);
+            site.Sql("DELETE FROM TabModules");
+            Assert.False(provider.DeleteItem(moduleId.ToString(), editor, site.PortalSettings, ItemType.Style));
         }
 
         [Fact]

@@ -160,6 +160,10 @@ namespace DordeTra
             else
             {
                 int ModuleID = GetModuleIdFromItemId(itemId);
+                if (ModuleID == -1)
+                {
+                    throw new MetaPostException("NoPostAvailable", "The item does not exist.");
+                }
                 thisItem = GetHtmlText(ModuleID);
                 ExpandableTextHtmlController objController = new ExpandableTextHtmlController();
                 ExpandableTextHtmlInfo info = objController.GetExpandableTextHtml(ModuleID, thisItemID);
@@ -209,7 +213,7 @@ namespace DordeTra
 
                         returnKey = item.StyleId;
                     }
-                    catch { }
+                    catch { throw; }
                 }
                 else
                 {
@@ -238,10 +242,10 @@ namespace DordeTra
                 List<ExpandableTextHtmlInfo> blogInfos = objController.GetExpandableTextHtmls(ModuleID, string.Empty);
                 foreach (ExpandableTextHtmlInfo blogInfo in blogInfos)
                 {
-                    if (blogInfo.Title == item.Title)
+                    // the newest item of the title is the one just added
+                    if (blogInfo.Title == item.Title && (returnKey == string.Empty || blogInfo.ItemId > Convert.ToInt32(returnKey)))
                     {
                         returnKey = blogInfo.ItemId.ToString();
-                        break;
                     }
                 }
 
@@ -323,7 +327,7 @@ namespace DordeTra
                         ProviderStructs.HtmlInfoStruct thisItem = GetHtmlText(Convert.ToInt32(styleId));
                         UpdateHtmlText(Convert.ToInt32(styleId), title, content);
                     }
-                    catch { }
+                    catch { return false; }
                 }
             }
             else
