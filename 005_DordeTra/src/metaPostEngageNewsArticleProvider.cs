@@ -544,7 +544,7 @@ namespace DordeTra
                 cat.CategoryName = categoryName;
                 cat.IsPrimary = false;
 
-                if (!list.Contains(cat))
+                if (!list.Exists(listed => listed.CategoryId == cat.CategoryId))
                 {
                     list.Add(cat);
                 }
