@@ -22,7 +22,7 @@ namespace MetaPostProvider.Announcements
             ModuleInfo module = oController.GetModuleByDefinition(portalId, FriendlyName);
 
             DotNetNuke.Entities.Modules.DesktopModuleController desktopController = new DesktopModuleController();
-            DesktopModuleInfo desktopModule = desktopController.GetDesktopModule(module.DesktopModuleID);
+            DesktopModuleInfo desktopModule = (module == null) ? null : desktopController.GetDesktopModule(module.DesktopModuleID);
 
             if (desktopModule == null)
             {
