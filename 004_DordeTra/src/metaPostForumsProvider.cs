@@ -292,8 +292,8 @@ namespace DordeTra
         public bool EditItem(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings, Item item)
         {
             List<string> imageNames = MetaPostServices.GetImageListFromItem(ref item);
-            this.UpdatePost(item, userInfo, portalSettings);
-            MetaPostServices.SaveItemImages(Convert.ToInt32(item.ItemId), imageNames, this.ProviderKey, portalSettings, userInfo.UserID);
+            int postId = this.UpdatePost(item, userInfo, portalSettings);
+            MetaPostServices.SaveItemImages(postId, imageNames, this.ProviderKey, portalSettings, userInfo.UserID);
             return true;
         }
 
@@ -303,6 +303,10 @@ namespace DordeTra
             ForumController fc = new ForumController();
             int postId = Convert.ToInt32(itemId);
             PostInfo post = pc.PostGet(postId, portalSettings.PortalId);
+            if (post == null)
+            {
+                throw new MetaPostException("NoPostAvailable", "There was en error retrieving the Forum entry.  Try closing and restarting the software you're using to edit your Forum post.");
+            }
             MetaPostServices.AuthorizeUser(AuthorizationType.RecentPosts, post.ForumID.ToString(), this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
             ForumInfo forum = fc.GetForum(post.ForumID);
             Config config = Config.GetForumConfig(forum.ModuleID);
@@ -377,6 +381,10 @@ namespace DordeTra
             int postId = Convert.ToInt32(item.ItemId);
             PostController pc = new PostController();
             PostInfo post = pc.PostGet(postId, portalSettings.PortalId);
+            if (post == null)
+            {
+                throw new MetaPostException("NoPostAvailable", "There was en error retrieving the Forum entry.  Try closing and restarting the software you're using to edit your Forum post.");
+            }
 
             retVal = post.ForumID;
 
@@ -671,14 +679,14 @@ namespace DordeTra
         {
             RegexOptions options = RegexOptions.IgnoreCase | RegexOptions.Singleline;
             string retVal = MetaPostServices.GetString("PostAuthorInfo", "by [DisplayName] on <span class=\"Forum_HeaderText\">[CreatedDate|d] at [CreatedTime|t]</span>", this.LocalizationFilePath, portalSettings.DefaultLanguage);
-            string sCreatedDatePattern = Regex.Match(retVal, @"\[createddate\|(?<pattern>[^\]])\]", options).Groups["pattern"].ToString();
-            string sCreatedTimePattern = Regex.Match(retVal, @"\[createdtime\|(?<pattern>[^\]])\]", options).Groups["pattern"].ToString();
+            string sCreatedDatePattern = Regex.Match(retVal, @"\[createddate\|(?<pattern>[^\]]+)\]", options).Groups["pattern"].ToString();
+            string sCreatedTimePattern = Regex.Match(retVal, @"\[createdtime\|(?<pattern>[^\]]+)\]", options).Groups["pattern"].ToString();
 
             retVal = Regex.Replace(retVal, @"\[displayname\]", postInfo.Author.DisplayName, options);
             if (sCreatedDatePattern != null)
-                retVal = Regex.Replace(retVal, @"\[createddate\|(?<pattern>[^\]])\]", postInfo.CreatedDate.ToString(sCreatedDatePattern), options);
+                retVal = Regex.Replace(retVal, @"\[createddate\|(?<pattern>[^\]]+)\]", postInfo.CreatedDate.ToString(sCreatedDatePattern), options);
             if (sCreatedTimePattern != null)
-                retVal = Regex.Replace(retVal, @"\[createdtime\|(?<pattern>[^\]])\]", postInfo.CreatedDate.ToString(sCreatedTimePattern), options);
+                retVal = Regex.Replace(retVal, @"\[createdtime\|(?<pattern>[^\]]+)\]", postInfo.CreatedDate.ToString(sCreatedTimePattern), options);
 
             return retVal;
         }
