@@ -465,7 +465,11 @@ namespace DordeTra
 				    SqlParameter param2 = new SqlParameter("@BodyContent", Content);
 				    SqlParameter[] parameters = { param1, param2 };
 
-				    DataProvider.Instance().ExecuteSQL(sqlstr, parameters);
+				    IDataReader updateReader = DataProvider.Instance().ExecuteSQL(sqlstr, parameters);
+				    if (updateReader != null)
+				    {
+				        updateReader.Dispose();
+				    }
 				    // At most one update is issued, even if the reader returns more rows.
 				    break;
 			   }
