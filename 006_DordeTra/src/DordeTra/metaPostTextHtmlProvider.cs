@@ -242,7 +242,7 @@ namespace DordeTra
                 List<ExpandableTextHtmlInfo> blogInfos = objController.GetExpandableTextHtmls(ModuleID, string.Empty);
                 foreach (ExpandableTextHtmlInfo blogInfo in blogInfos)
                 {
-                    // the newest item of the title is the one just added
+                    // The newest item of the title is the one just added.
                     if (blogInfo.Title == item.Title && (returnKey == string.Empty || blogInfo.ItemId > Convert.ToInt32(returnKey)))
                     {
                         returnKey = blogInfo.ItemId.ToString();
