@@ -1,4 +1,4 @@
-// Stand-in for the DNNArticle module (third-party, not in this project): the members that part 003
+// Stand-in for the DNNArticle module (third-party, not in this project): the members that DordeTra.DNNArticle
 // calls, over the tables and procedures of DNNArticle.SqlDataProvider.
 using System;
 using System.Collections;

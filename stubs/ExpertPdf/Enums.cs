@@ -1,5 +1,5 @@
 // Stand-in for the ExpertPdf HTML-to-PDF library (third-party, not in this project): the enums that
-// part 011's settings control lists.
+// AlrelinNewsArticles' settings control lists.
 namespace ExpertPdf.HtmlToPdf
 {
     public enum PdfPageSize

@@ -1,5 +1,5 @@
 // Stand-in for the DNN Forum module (third-party, not in this project): the groups, forums, threads,
-// posts and forum users that part 004 calls, over the tables of Forum.SqlDataProvider.
+// posts and forum users that DordeTra.Forum calls, over the tables of Forum.SqlDataProvider.
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -1,5 +1,5 @@
 // Stand-in for the DNN Forum module (third-party, not in this project): its settings, permissions,
-// word filter, links and notification mail as part 004 calls them.
+// word filter, links and notification mail as DordeTra.Forum calls them.
 using System;
 using System.Collections;
 using System.Collections.Generic;

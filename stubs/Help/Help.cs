@@ -1,4 +1,4 @@
-// Stand-in for the DNN Help module (third-party, not in this project): the members that part 008
+// Stand-in for the DNN Help module (third-party, not in this project): the members that DordeTra.Help
 // calls, over the Help tables of Help.SqlDataProvider.
 using System;
 using System.Collections;

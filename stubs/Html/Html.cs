@@ -1,4 +1,4 @@
-// Stand-in for DNN's Text/HTML module (not in this project): the members that part 010 calls, over
+// Stand-in for DNN's Text/HTML module (not in this project): the members that DordeTra.TextHtml calls, over
 // the versioned HtmlText table of Html.SqlDataProvider.
 using System;
 

@@ -1,5 +1,5 @@
-// Stand-in for the Magic Content module (third-party, not in this project): the members that part
-// 009 calls, over the pnc_Content table of MagicContent.SqlDataProvider.
+// Stand-in for the Magic Content module (third-party, not in this project): the members that
+// DordeTra.MagicContent calls, over the pnc_Content table of MagicContent.SqlDataProvider.
 using System;
 using System.Collections;
 
