@@ -89,7 +89,7 @@ namespace DordeTra
             // calls; a non-numeric value throws in Convert.ToInt32.
             int announcementsModuleId = MetaPostServices.GetModuleIdByTabModuleId(Convert.ToInt32(moduleLevelId));
 
-            List<Item> getRecentItems = new List<Item>();
+            List<Item> recentItems = new List<Item>();
             announcementController = MetaPostProvider.Announcements.ControllerFactory.CreateController(portalSettings.PortalId, announcementsModuleId);
              
             // Null dates are passed for both date arguments of GetAnnouncements.
@@ -99,8 +99,8 @@ namespace DordeTra
                 int postCount = 0;
                 foreach (AnnouncementInfo announcement in announcementItems)
                 {
-                    Item item = AnnouncementsInfoAdapter.ExtractAnnouncemntInfo(announcement, portalSettings.PortalId);
-                    getRecentItems.Add(item);
+                    Item item = AnnouncementsInfoAdapter.ExtractAnnouncementInfo(announcement, portalSettings.PortalId);
+                    recentItems.Add(item);
                     postCount++;
                     // The check follows the add, so a numberOfItems of zero or less still returns
                     // one item.
@@ -114,17 +114,14 @@ namespace DordeTra
                 throw new MetaPostException(STR_RecentPostsError, "There are no Announcements associated with this user account.  Please enter a user account which has been associated with an Announcements module.");
             }
 
-            return getRecentItems.ToArray();
+            return recentItems.ToArray();
         }
 
         public Item GetItem(string itemId, UserInfo userInfo, PortalSettings portalSettings, ItemType itemType)
         {
-            Item item = new Item();
-
-            int announcementsModuleId = 0;
             // The item id alone identifies the owning module; the rights check below depends on
             // this lookup.
-            announcementsModuleId = this.GetModuleIdFromItemId(itemId, portalSettings.PortalId);
+            int announcementsModuleId = this.GetModuleIdFromItemId(itemId, portalSettings.PortalId);
 
             // Editing rights are checked against the module id as a string, not the tab-module id
             // used by the add path.
@@ -133,7 +130,7 @@ namespace DordeTra
             announcementController = MetaPostProvider.Announcements.ControllerFactory.CreateController(portalSettings.PortalId, announcementsModuleId);
 
             AnnouncementInfo announcement = announcementController.GetAnnouncement(Convert.ToInt32(itemId), announcementsModuleId);
-            item = AnnouncementsInfoAdapter.ExtractAnnouncemntInfo(announcement, portalSettings.PortalId);
+            Item item = AnnouncementsInfoAdapter.ExtractAnnouncementInfo(announcement, portalSettings.PortalId);
 
             return item;
         }
@@ -148,9 +145,6 @@ namespace DordeTra
             // stored only after the new id exists.
             List<string> imageList = MetaPostServices.GetImageListFromItem(ref item);
             int announcementsModuleId = MetaPostServices.GetModuleIdByTabModuleId(Convert.ToInt32(moduleLevelId));
-            // Read but not used further in this method.
-            bool styleDetectionPost = item.StyleDetectionPost;
-
             // Overwritten again inside AddAnnouncement with the integer -1, so the value placed
             // here never reaches the data layer.
             item.ItemId = "-1";
@@ -265,7 +259,6 @@ namespace DordeTra
         {
             announcementController = MetaPostProvider.Announcements.ControllerFactory.CreateController(userInfo.PortalID, moduleId);
 
-            int newAnnouncementItemId = 0;
             // -1 marks the item as new; FillAnnouncementInfo copies it into ItemId.
             const int cannotModifyIfNegative = -1;
 
@@ -274,7 +267,7 @@ namespace DordeTra
             item.ItemId = cannotModifyIfNegative;
             AnnouncementsInfoAdapter.FillAnnouncementInfo(ref announcementInfo, item, moduleId, userInfo);
 
-            newAnnouncementItemId = announcementController.Add(announcementInfo);
+            int newAnnouncementItemId = announcementController.Add(announcementInfo);
 
             return newAnnouncementItemId;
         }

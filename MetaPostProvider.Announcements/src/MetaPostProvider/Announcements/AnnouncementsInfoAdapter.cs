@@ -19,7 +19,7 @@ namespace MetaPostProvider.Announcements
             announcementInfo.ModuleId = moduleId;
             announcementInfo.ItemId = Convert.ToInt32(item.ItemId);
             announcementInfo.Title = HttpUtility.HtmlDecode(item.Title);
-            // The content is HTML-encoded on save, and ExtractAnnouncemntInfo decodes it on read.
+            // The content is HTML-encoded on save, and ExtractAnnouncementInfo decodes it on read.
             announcementInfo.Description = HttpUtility.HtmlEncode(item.Content);
 
             announcementInfo.CreatedDate = DateTime.Now;
@@ -33,7 +33,7 @@ namespace MetaPostProvider.Announcements
             announcementInfo.PublishDate = publishDate;
         }
 
-        public static DordeTra.Item ExtractAnnouncemntInfo(AnnouncementInfo info, int portalId)
+        public static DordeTra.Item ExtractAnnouncementInfo(AnnouncementInfo info, int portalId)
         {
             DordeTra.Item currentEntry = new DordeTra.Item();
 
