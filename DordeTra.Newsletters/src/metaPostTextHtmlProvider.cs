@@ -75,9 +75,9 @@ namespace DordeTra
             module.ModuleLevelId = portalSettings.PortalId.ToString(); // moduleLevelId not used
             // If the text contains "[PortalName]", it is replaced below, so a portal named "Main
             // Site" gives "Newsletters for Main Site".
-            string s = MetaPostServices.GetString("DefaultAccountName", "Newsletters for [PortalName]", this.LocalizationFilePath, portalSettings.DefaultLanguage);
-            s = s.Replace("[PortalName]", portalSettings.PortalName);
-            module.ModuleName = s;
+            string accountName = MetaPostServices.GetString("DefaultAccountName", "Newsletters for [PortalName]", this.LocalizationFilePath, portalSettings.DefaultLanguage);
+            accountName = accountName.Replace("[PortalName]", portalSettings.PortalName);
+            module.ModuleName = accountName;
             module.Url = MetaPostServices.GetRedirectUrl(providerKey, portalSettings.HomeTabId);
 
             // add data back to collection
@@ -189,7 +189,7 @@ namespace DordeTra
                 int fCampaignSecuredRoles = reader.GetOrdinal("CampaignSecuredRoles");
                 int fCampaignSystemID = reader.GetOrdinal("CampaignSystemID");
                 int fBodyContent = reader.GetOrdinal("BodyContent");
-                int fName = reader.GetOrdinal("Subject");
+                int fSubject = reader.GetOrdinal("Subject");
                 int fCreateDate = reader.GetOrdinal("CreateDate");
 
                 while (reader.Read())
@@ -197,7 +197,7 @@ namespace DordeTra
                     if (IsUserPrivileged(userInfo, reader.GetString(fCampaignSecuredRoles)))
                     {
                         item.ItemId = reader.GetInt32(fCampaignSystemID);
-                        item.Title = reader.GetString(fName);
+                        item.Title = reader.GetString(fSubject);
                         item.Content = reader.GetString(fBodyContent);
                         item.DateCreated = reader.GetDateTime(fCreateDate);
                         item.Link = Globals.NavigateURL(portalSettings.HomeTabId);
@@ -250,16 +250,16 @@ namespace DordeTra
         /// <returns>A <see langword="Boolean"/> value specifying whether the operation was successful.</returns>
         public bool EditItem(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings, Item item)
         {
-            //202 Get image list from post content and clean post content by removing the images
+            // Get image list from post content and clean post content by removing the images
             List<string> entries = MetaPostServices.GetImageListFromItem(ref item);
 
-            //ADDED [RSS:: token fix
+            // Repair the [RSS:: tokens
             string FixedContent = RepairRSSTokens(item.Content);
 
-            //202 Update details
-            UpdateHtmlText(Convert.ToInt32(item.ItemId), item.Title, FixedContent, userInfo, portalSettings);
+            // Update details
+            UpdateCampaign(Convert.ToInt32(item.ItemId), item.Title, FixedContent, userInfo, portalSettings);
 
-            //202 Save images
+            // Save images
             MetaPostServices.SaveItemImages(Convert.ToInt32(item.ItemId), entries, this.ProviderKey, portalSettings, userInfo.UserID);
 
             // Always true. Any failure surfaces only as an exception from the calls above.
@@ -296,8 +296,7 @@ namespace DordeTra
         public ItemCategoryInfo[] GetCategories(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings)
         {
             // Null is returned, not an empty array.
-            ItemCategoryInfo[] itemCategoriesInfo = null;            
-            return itemCategoriesInfo;
+            return null;
         }
 
         /// <summary>
@@ -339,8 +338,7 @@ namespace DordeTra
         public int NewCategory(string moduleLevelId, NewItemCategory category, UserInfo userInfo, PortalSettings portalSettings)
         {
             // No category is created; 0 is returned for every request.
-            int id = 0;
-            return id;
+            return 0;
 
         }
 
@@ -385,15 +383,14 @@ namespace DordeTra
             // The stored list is separated by semicolons, so "Editors;Sales" becomes { "Editors",
             // "Sales" }. There is no trimming, so "Editors; Sales" yields " Sales", which never
             // matches "Sales".
-            string[] letters = roles.Split(';');
-            string[] rolesArray = userInfo.Roles;
+            string[] campaignRoles = roles.Split(';');
 
             // Once any pair of roles matches, the result stays true for the rest of the loop.
-            foreach (string s in rolesArray)
+            foreach (string userRole in userInfo.Roles)
             {
-                foreach (string s2 in letters)
+                foreach (string campaignRole in campaignRoles)
                 {
-                    if (s2 == s)
+                    if (campaignRole == userRole)
                     {
                         isPrivileged = true;
                         break;
@@ -416,18 +413,16 @@ namespace DordeTra
             Regex r = new Regex(@"\[RSS::[^]]*\]");
 			// Regex.Replace throws ArgumentNullException for null content, so the item must carry
 			// content.
-			return r.Replace(Content, new MatchEvaluator(TestMatchEvaluator));
+			return r.Replace(Content, new MatchEvaluator(RepairRSSToken));
         }
 
         /// <summary>
         /// Only the matched token is rewritten, so "[RSS::a&amp;amp;b]" becomes "[RSS::a&amp;b]"
         /// while an "&amp;amp;" in the surrounding content stays encoded.
         /// </summary>
-        public static string TestMatchEvaluator(Match match)
+        public static string RepairRSSToken(Match match)
         {
-            string value = string.Empty;
-
-            value = match.Value.Replace("&amp;", "&");
+            string value = match.Value.Replace("&amp;", "&");
 
             return value;
         }
@@ -439,7 +434,7 @@ namespace DordeTra
 		 /// Nothing is written and no error is raised when no row matches or the user lacks the
 		 /// campaign roles.
 		 /// </summary>
-		 public void UpdateHtmlText(int CampaignSystemId, string Title, string Content, UserInfo User, PortalSettings PortalSettings)
+		 public void UpdateCampaign(int CampaignSystemId, string Title, string Content, UserInfo User, PortalSettings PortalSettings)
 		 {
               // The campaign's roles are read again here before any write. This way the update
               // depends on the campaign row and the user's roles, not on what the client sent. The
@@ -461,9 +456,7 @@ namespace DordeTra
                     string sqlstr = "UPDATE {databaseOwner}{objectQualifier}OnyakAXCampaign SET " +
 				   "Subject = @Subject, BodyContent=@BodyContent WHERE CampaignSystemId = " + CampaignSystemId.ToString() + " and PortalID = " + PortalSettings.PortalId.ToString();
 
-				    SqlParameter param1 = new SqlParameter("@Subject", Title);
-				    SqlParameter param2 = new SqlParameter("@BodyContent", Content);
-				    SqlParameter[] parameters = { param1, param2 };
+				    SqlParameter[] parameters = { new SqlParameter("@Subject", Title), new SqlParameter("@BodyContent", Content) };
 
 				    IDataReader updateReader = DataProvider.Instance().ExecuteSQL(sqlstr, parameters);
 				    if (updateReader != null)
