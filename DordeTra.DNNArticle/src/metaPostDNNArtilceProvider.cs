@@ -62,7 +62,6 @@ namespace DordeTra
             List<DnnModuleInfoStruct> dnnModules = MetaPostServices.GetModuleInfos(providerKey, portalSettings.PortalId);
             if (dnnModules.Count > 0)
             {
-                modules = new ModuleInfoStruct[dnnModules.Count];
                 for (int i = 0; i < dnnModules.Count; i++)
                 {
                     ModuleInfoStruct mis = new ModuleInfoStruct();
@@ -177,12 +176,10 @@ namespace DordeTra
             if (itemType == ItemType.Post)
             {
 
-                int intModuleId = 0;
-                intModuleId = Convert.ToInt32(GetModuleIdFromItemId(itemId, portalSettings.PortalId));
+                int intModuleId = Convert.ToInt32(GetModuleIdFromItemId(itemId, portalSettings.PortalId));
                 
                 ZLDNN.Modules.DNNArticle.DNNArticleController controller =  new ZLDNN.Modules.DNNArticle.DNNArticleController();
                 ZLDNN.Modules.DNNArticle.DNNArticleInfo a = controller.GetDNNArticle(intModuleId, Convert.ToInt32(itemId));
-                System.Boolean bTitle = MetaPostServices.ContainsHtml(HttpUtility.HtmlDecode(a.Title));
                 item.Title = HttpUtility.HtmlDecode(a.Title);
                 item.Content = HttpUtility.HtmlDecode(a.Content);
                 item.Summary = HttpUtility.HtmlDecode(a.Description);
@@ -193,7 +190,7 @@ namespace DordeTra
                 item.ItemId = a.ItemId;
 
                 UserController uc = new UserController();
-                UserInfo author = uc.GetUser(portalSettings.PortalId, Convert.ToInt32(a.CreatedByUser));
+                UserInfo author = uc.GetUser(portalSettings.PortalId, a.CreatedByUser);
                 item.AuthorId = (author == null) ? string.Empty : author.DisplayName;
 
                 ZLDNN.Modules.DNNArticle.ArticleAssignedCategoriesController controllerAssignedCategories = new ZLDNN.Modules.DNNArticle.ArticleAssignedCategoriesController();
@@ -294,7 +291,7 @@ namespace DordeTra
             {
                 ModuleController modCon = new ModuleController();
                 ModuleInfo modInfo = modCon.GetModule(intModuleId, Null.NullInteger, false);
-                int iTabId = ((ContentItem)modInfo).TabID;
+                int iTabId = modInfo.TabID;
                 string strURL = Globals.NavigateURL(iTabId, string.Empty, new string[] { "selectedmoduleid=" + intModuleId  , "smid=" + intModuleId  , "ArticleId=" + itemNewId  });
                 MetaPostServices.SetTempInstallUrl(ProviderKey, strURL);
             }
@@ -324,7 +321,7 @@ namespace DordeTra
             {
                 ModuleController modCon = new ModuleController();
                 ModuleInfo modInfo = modCon.GetModule(Convert.ToInt32(strModuleId), Null.NullInteger, false);
-                int iTabId = ((ContentItem)modInfo).TabID;
+                int iTabId = modInfo.TabID;
                 string strURL = Globals.NavigateURL(iTabId, string.Empty, new string[] { "selectedmoduleid=" + strModuleId, "smid=" + strModuleId, "ArticleId=" + item.ItemId });
                 MetaPostServices.SetTempInstallUrl(ProviderKey, strURL);
             }
@@ -387,9 +384,8 @@ namespace DordeTra
         }
         public ItemCategory[] GetItemCategories(string itemId, UserInfo userInfo, PortalSettings portalSettings)
         {
-            int intModuleId = 0;
             System.Collections.Generic.List<ItemCategory> itemCategories = new System.Collections.Generic.List<ItemCategory>();
-            intModuleId = Convert.ToInt32(GetModuleIdFromItemId(itemId, portalSettings.PortalId));
+            int intModuleId = Convert.ToInt32(GetModuleIdFromItemId(itemId, portalSettings.PortalId));
             ZLDNN.Modules.DNNArticle.DNNArticleController controller = new ZLDNN.Modules.DNNArticle.DNNArticleController();
             ZLDNN.Modules.DNNArticle.DNNArticleInfo a = controller.GetDNNArticle(intModuleId, Convert.ToInt32(itemId));
 
@@ -441,8 +437,6 @@ namespace DordeTra
         }
         public int NewCategory(string moduleLevelId, NewItemCategory category, UserInfo userInfo, PortalSettings portalSettings)
         {
-            ModuleController controller = new ModuleController();
-
             throw new MetaPostException("FeatureNotImplemented", "This feature is currently not implemented.");
           
         }
@@ -481,7 +475,7 @@ namespace DordeTra
         {
             ZLDNN.Modules.DNNArticle.DNNArticleController controller = new ZLDNN.Modules.DNNArticle.DNNArticleController();
            
-            int itemNewId = 0;
+            int itemNewId;
             ZLDNN.Modules.DNNArticle.DNNArticleInfo dnnArticleInfo;
 
             if (Convert.ToInt32(item.ItemId) == -1)
@@ -510,7 +504,7 @@ namespace DordeTra
             dnnArticleInfo.UpdateDate= DateTime.Now;
             if (dnnArticleInfo.ItemId == -1) dnnArticleInfo.Clicks = 0;
             dnnArticleInfo.IsApproved= IsApprove(userInfo, moduleId);
-            dnnArticleInfo.ModuleId= Convert.ToInt32(moduleId);
+            dnnArticleInfo.ModuleId= moduleId;
              
             
            
@@ -643,7 +637,6 @@ namespace DordeTra
         {
             if (IsEmail(moduleId))
             {
-                ZLDNN.Modules.DNNArticle.DNNArticleController controller = new ZLDNN.Modules.DNNArticle.DNNArticleController();
                 string strBody = obj.CategoryName + ":" + obj.Title;
                 
                 Mail.SendMail(email, EmailTo(moduleId, email), "", "", MailPriority.Normal, EmailSubject(moduleId),
