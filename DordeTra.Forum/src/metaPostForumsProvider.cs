@@ -370,14 +370,12 @@ namespace DordeTra
 
         public int NewCategory(string moduleLevelId, NewItemCategory category, UserInfo userInfo, PortalSettings portalSettings)
         {
-            int retVal = 0;
-            return retVal;
+            return 0;
         }
         #endregion
 
         private int UpdatePost(Item item, UserInfo userInfo, PortalSettings portalSettings)
         {
-            int retVal;
             int postId = Convert.ToInt32(item.ItemId);
             PostController pc = new PostController();
             PostInfo post = pc.PostGet(postId, portalSettings.PortalId);
@@ -386,9 +384,7 @@ namespace DordeTra
                 throw new MetaPostException("NoPostAvailable", "There was en error retrieving the Forum entry.  Try closing and restarting the software you're using to edit your Forum post.");
             }
 
-            retVal = post.ForumID;
-
-            return this.UpdatePost(item, retVal, userInfo, portalSettings);
+            return this.UpdatePost(item, post.ForumID, userInfo, portalSettings);
         }
 
         private int UpdatePost(Item item, int forumId, UserInfo userInfo, PortalSettings portalSettings)
@@ -399,7 +395,7 @@ namespace DordeTra
             ForumController fc = new ForumController();
             ForumInfo forumInfo = fc.GetForum(forumId);
             Config config = Config.GetForumConfig(forumInfo.ModuleID);
-            bool isNotEdit = false;
+            bool isEdit = false;
             ForumEmailType forumEmailType;
             ForumUserController fuc = new ForumUserController();
             ForumUser forumUser = fuc.UserGet(portalSettings.PortalId, userInfo.UserID, forumInfo.ModuleID);
@@ -466,7 +462,7 @@ namespace DordeTra
             post.Body = HttpUtility.HtmlEncode(item.Content);
 
             if (post.PostID != -1 && (string.IsNullOrEmpty(item.ExtendedContent)))
-                isNotEdit = true;
+                isEdit = true;
 
             PortalSecurity oForumSecurity = new PortalSecurity();
             string ipAddress = HttpContext.Current.Request.UserHostAddress;
@@ -509,7 +505,7 @@ namespace DordeTra
             }
             else
             {
-                if (isNotEdit)
+                if (isEdit)
                 {
                     // Only the author of a post or a forum moderator may change it.
                     if ((post.Author == null || post.Author.UserID != userInfo.UserID) && !security.IsForumModerator())
