@@ -66,8 +66,6 @@ namespace DordeTra
             List<DnnModuleInfoStruct> mList = MetaPostServices.GetModuleInfos(providerKey, portalSettings.PortalId);
             if (mList.Count > 0)
             {
-                newSimpleModuleList = new ModuleInfoStruct[mList.Count];
-
                 for (int i = 0; i < mList.Count; i++)
                 {
                     if (IsUserPrivileged(userInfo, "PublishAuthorRole0", mList[i].ModuleId))
@@ -157,7 +155,6 @@ namespace DordeTra
         public Item GetItem(string itemId, UserInfo userInfo, PortalSettings portalSettings, ItemType itemType)
         {
             Item item = new Item();
-            string imageUrl = string.Empty;
             Article avItem = Article.GetArticle(Convert.ToInt32(itemId));
 
             if (avItem == null)
@@ -170,7 +167,7 @@ namespace DordeTra
             item.Permalink = Globals.NavigateURL(avItem.DisplayTabId);
             item.StartDate = Convert.ToDateTime(avItem.StartDate);
             item.ExtendedContent = HttpUtility.HtmlDecode(avItem.ArticleText);
-            imageUrl = avItem.Thumbnail;
+            string imageUrl = avItem.Thumbnail;
             item.Content = HttpUtility.HtmlDecode(avItem.Description);
             item.Keywords = avItem.MetaKeywords;
             List<ItemCategory> categoryList = GetArticleCategories(avItem);
@@ -288,7 +285,6 @@ namespace DordeTra
             List<ItemCategory> currentCategories = GetArticleCategories(article);
             List<ItemCategory> categoriesToAdd = new List<ItemCategory>();
             List<ItemCategory> categoriesToRemove = new List<ItemCategory>();
-            int id = Convert.ToInt32(itemId);
             
             foreach (ItemCategory currentCategory in currentCategories)
             {
@@ -494,9 +490,9 @@ namespace DordeTra
 
                 foreach (Match match in matchCollection)
                 {
-                    string regex2 = "href=\"(?<src>[^\"]+?)\"";
+                    string hrefRegex = "href=\"(?<src>[^\"]+?)\"";
                     input = match.Value;
-                    Match imageMatch = Regex.Match(input, regex2, options);
+                    Match imageMatch = Regex.Match(input, hrefRegex, options);
                     
                     if (imageMatch != null && imageMatch.Groups["src"].Captures.Count > 0)
                     {
@@ -527,8 +523,7 @@ namespace DordeTra
             {
                 string categoryName = Engage.Dnn.Publish.Util.ItemType.GetItemName(category.ParentItemId);
                 ItemCategory cat = new ItemCategory();
-                int id = category.ParentItemId;
-                cat.CategoryId = id.ToString();
+                cat.CategoryId = category.ParentItemId.ToString();
                 cat.CategoryName = categoryName;
                 cat.IsPrimary = true;
                 list.Add(cat);
@@ -628,8 +623,7 @@ namespace DordeTra
                         if (moduleCategory.CategoryName == categoryName)
                         {
                             ItemCategory cat = new ItemCategory();
-                            int id = moduleCategory.CategoryId;
-                            cat.CategoryId = id.ToString();
+                            cat.CategoryId = moduleCategory.CategoryId.ToString();
                             cat.CategoryName = moduleCategory.CategoryName;
                             catsToSet.Add(cat);
                             break;
@@ -642,8 +636,7 @@ namespace DordeTra
                 if (moduleCategories.Count > 0)
                 {
                     ItemCategory nCat = new ItemCategory();
-                    int id = moduleCategories[0].CategoryId;
-                    nCat.CategoryId = id.ToString();
+                    nCat.CategoryId = moduleCategories[0].CategoryId.ToString();
                     nCat.CategoryName = moduleCategories[0].CategoryName;
                     catsToSet.Add(nCat);
                 }
