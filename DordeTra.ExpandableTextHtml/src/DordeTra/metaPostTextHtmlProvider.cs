@@ -249,8 +249,8 @@ namespace DordeTra
                     }
                 }
 
-                ModuleController objController2 = new ModuleController();
-                ModuleInfo objModule = objController2.GetModule(ModuleID, Null.NullInteger, false);
+                ModuleController moduleController = new ModuleController();
+                ModuleInfo objModule = moduleController.GetModule(ModuleID, Null.NullInteger, false);
                 MetaPostServices.SetTempInstallUrl(ProviderKey, Globals.NavigateURL(objModule.TabID));
 
                 
@@ -344,9 +344,7 @@ namespace DordeTra
 
         public ItemCategoryInfo[] GetCategories(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings)
         {
-            ItemCategoryInfo[] info = null;
-            
-            return info;
+            return null;
         }
 
         public bool SetItemCategories(string itemId, ItemCategory[] itemCategories, UserInfo userInfo, PortalSettings portalSettings)
@@ -378,7 +376,7 @@ namespace DordeTra
 
             ModuleController objController = new ModuleController();
             ModuleInfo htmlInfo = objController.GetModule(moduleId, Null.NullInteger);
-            Hashtable htmltableInfo = objController.GetModuleSettings(Convert.ToInt32(moduleId));
+            Hashtable htmltableInfo = objController.GetModuleSettings(moduleId);
 
             hInfo.Id = moduleId;
             hInfo.Title = htmlInfo.ModuleTitle;
