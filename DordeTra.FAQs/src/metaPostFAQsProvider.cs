@@ -167,10 +167,9 @@ namespace DordeTra
 
             //Get the moduleId from the itemId.  We do this because
             //we have to talk to the FAQsController...
-            int moduleId = 0;
             // A FAQ is addressed by its ItemId alone, so the owning module is looked up first.
             // Authorization and the FAQ controller both need that ModuleId.
-            moduleId = Convert.ToInt32(this.GetModuleIdFromItemId(itemId, portalSettings.PortalId));
+            int moduleId = Convert.ToInt32(this.GetModuleIdFromItemId(itemId, portalSettings.PortalId));
 
             //check authorization...
             MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, moduleId.ToString(), this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
@@ -226,7 +225,6 @@ namespace DordeTra
             //for all modules.
             int moduleId = MetaPostServices.GetModuleIdByTabModuleId(Convert.ToInt32(moduleLevelId));
 
-            bool styleDetection = item.StyleDetectionPost;
             item.ItemId = "-1";
             // The FAQ is saved before its images, because the image file names are built from the
             // ItemId, which a new FAQ only gets from AddFAQ.
@@ -250,9 +248,8 @@ namespace DordeTra
             string moduleId = this.GetModuleIdFromItemId((string)item.ItemId, portalSettings.PortalId);
 
             //check authorization...
-            MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, moduleId.ToString(), this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
+            MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, moduleId, this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
             
-            item.ItemId = (object)item.ItemId;
             this.UpdateFaq(item, Convert.ToInt32(moduleId), userInfo);
             // The id sent by the editor is kept as is, so images are saved under the same ItemId
             // that was updated.
@@ -272,7 +269,7 @@ namespace DordeTra
             string moduleId = this.GetModuleIdFromItemId(itemId, portalSettings.PortalId);
 
             //check authorization...
-            MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, moduleId.ToString(), this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
+            MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, moduleId, this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
 
             //Delete the FAQ...
             FAQs.FAQsController faqController = new FAQs.FAQsController();
@@ -355,8 +352,6 @@ namespace DordeTra
         /// </summary>
         public int NewCategory(string moduleLevelId, NewItemCategory category, UserInfo userInfo, PortalSettings portalSettings)
         {
-            DotNetNuke.Entities.Modules.ModuleController moduleController = new DotNetNuke.Entities.Modules.ModuleController();
-
             throw new MetaPostException("FeatureNotImplemented", "This feature is currently not implemented.");
         }
         #endregion
@@ -377,7 +372,7 @@ namespace DordeTra
             FAQs.FAQsController faqController = new FAQs.FAQsController();
             FAQs.CategoryInfo catInfo = null;
 
-            int itemId = 0;
+            int itemId;
             //Category Handling
             if (item.Categories.Length > 0)
             {
@@ -410,7 +405,7 @@ namespace DordeTra
             faq.ViewCount = 0;
             faq.CreatedDate = DateTime.Now;
             faq.DateModified = DateTime.Now;
-            faq.ModuleId = Convert.ToInt32(moduleId);
+            faq.ModuleId = moduleId;
             // Encoding happens after the question and answer are chosen, so both parts of a split
             // post are encoded too. Every reader in this class HtmlDecodes these fields, so stored
             // text must stay encoded.
