@@ -85,12 +85,12 @@ namespace DordeTra
 
             List<Item> items = new List<Item>();
 
-            HelpController th = new HelpController();
-            ArrayList helpItems = th.GetByModules(moduleId);
+            HelpController helpController = new HelpController();
+            ArrayList helpItems = helpController.GetByModules(moduleId);
 
             if (helpItems.Count > 0)
             {
-                int num = 0;
+                int count = 0;
 
                 foreach (TutorialInfo helpItem in helpItems)
                 {
@@ -102,9 +102,9 @@ namespace DordeTra
 
                     items.Add(item);
 
-                    num++;
+                    count++;
 
-                    if (num >= numberOfItems)
+                    if (count >= numberOfItems)
                     {
                         break;
                     }
@@ -122,10 +122,10 @@ namespace DordeTra
         {
             Item item = new Item();
 
-            HelpController th = new HelpController();
+            HelpController helpController = new HelpController();
             TutorialInfo tutorial;
 
-            tutorial = th.Get(Convert.ToInt32(itemId));
+            tutorial = helpController.Get(Convert.ToInt32(itemId));
 
             string currentModuleId = GetModuleIdFromItemId(itemId, portalSettings.PortalId);
 
@@ -173,7 +173,7 @@ namespace DordeTra
 
             string currentModuleId = GetModuleIdFromItemId((string)item.ItemId, portalSettings.PortalId);
 
-            MetaPostServices.AuthorizeUser(AuthorizationType.Update, currentModuleId.ToString(), GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
+            MetaPostServices.AuthorizeUser(AuthorizationType.Update, currentModuleId, GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
 
             UpdateHelp(item, Convert.ToInt32(currentModuleId), userInfo);            
 
@@ -183,20 +183,20 @@ namespace DordeTra
         }
         public bool DeleteItem(string itemId, DotNetNuke.Entities.Users.UserInfo userInfo, DotNetNuke.Entities.Portals.PortalSettings portalSettings, ItemType itemType)
         {
-            HelpController th = new HelpController();
+            HelpController helpController = new HelpController();
             int numHelpItemID = Convert.ToInt32(itemId);
 
             string currentModuleId = GetModuleIdFromItemId(itemId, portalSettings.PortalId);
 
             MetaPostServices.AuthorizeUser(AuthorizationType.Update, currentModuleId, GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
 
-            int[] categoryIds = th.TutorialCategoryList(numHelpItemID);
+            int[] categoryIds = helpController.TutorialCategoryList(numHelpItemID);
             foreach (int categoryId in categoryIds)
             {
-                th.TutorialDeleteCategory(numHelpItemID, categoryId);
+                helpController.TutorialDeleteCategory(numHelpItemID, categoryId);
             }
 
-            th.Delete(numHelpItemID);
+            helpController.Delete(numHelpItemID);
 
             return true;
         }
@@ -243,8 +243,8 @@ namespace DordeTra
         private bool UpdateItemCategories(string itemId, ItemCategory[] itemCategories)
         {
 
-            HelpController th = new HelpController();
-            int[] helpCategories = th.TutorialCategoryList(Convert.ToInt32(itemId));
+            HelpController helpController = new HelpController();
+            int[] helpCategories = helpController.TutorialCategoryList(Convert.ToInt32(itemId));
             List<int> addCategories = new List<int>();
             List<int> removeCategories = new List<int>();
             int helpItemId = Convert.ToInt32(itemId);
@@ -290,13 +290,13 @@ namespace DordeTra
 
             foreach (int i in addCategories)
             {
-                int maxsortOrder = th.GetMaximumTutorialCategoryViewOrder(i);
-                th.TutorialAddToCategory(helpItemId, i, maxsortOrder);
+                int maxsortOrder = helpController.GetMaximumTutorialCategoryViewOrder(i);
+                helpController.TutorialAddToCategory(helpItemId, i, maxsortOrder);
             }
 
             foreach (int i in removeCategories)
             {
-                th.TutorialDeleteCategory(helpItemId, i);
+                helpController.TutorialDeleteCategory(helpItemId, i);
             }
 
             return true;
@@ -308,16 +308,16 @@ namespace DordeTra
 
             int moduleId = Convert.ToInt32(GetModuleIdFromItemId(itemId, portalSettings.PortalId));
 
-            HelpController th = new HelpController();            
+            HelpController helpController = new HelpController();            
             CategoryController cat = new CategoryController();
 
-            TutorialInfo tutorial = th.Get(Convert.ToInt32(itemId));
+            TutorialInfo tutorial = helpController.Get(Convert.ToInt32(itemId));
 
             if (tutorial.TutorialID != -1)
             {
                 ItemCategory itemCategory;
 
-                int[] categoryIds = th.TutorialCategoryList(tutorial.TutorialID);
+                int[] categoryIds = helpController.TutorialCategoryList(tutorial.TutorialID);
 
                 foreach (int catId in categoryIds)
                 {
@@ -337,8 +337,6 @@ namespace DordeTra
 
         public int NewCategory(string moduleLevelId, NewItemCategory category, DotNetNuke.Entities.Users.UserInfo userInfo, DotNetNuke.Entities.Portals.PortalSettings portalSettings)
         {/* Not implemented*/
-            ModuleController obj = new ModuleController();
-           
             throw new MetaPostException("FeatureNotImplemented", "This feature is currently not implemented.");
         }
         
@@ -359,9 +357,9 @@ namespace DordeTra
 
         private int UpdateHelp(Item item, int moduleId, DotNetNuke.Entities.Users.UserInfo userInfo)
         {
-            HelpController th = new HelpController();
+            HelpController helpController = new HelpController();
             CategoryController cat = new CategoryController();
-            int returnValue = 0;
+            int returnValue;
 
             TutorialInfo help = new TutorialInfo();
             help.TutorialID = item.ItemId.ToString() == "-1" ? -1 : Convert.ToInt32(item.ItemId);
@@ -370,7 +368,7 @@ namespace DordeTra
             help.LastUpdated = DateTime.Now;
 
             help.Title = item.Title;
-            help.ModuleID = Convert.ToInt32(moduleId);
+            help.ModuleID = moduleId;
             
 
             int categoryModuleID = GetCategoryModuleID(moduleId);
@@ -390,8 +388,7 @@ namespace DordeTra
                         {
                             itemCategory = new ItemCategory();
 
-                            int id = categoryInfo.CategoryID;
-                            itemCategory.CategoryId = id.ToString();
+                            itemCategory.CategoryId = categoryInfo.CategoryID.ToString();
                             itemCategory.CategoryName = categoryInfo.Name;
 
                             categories.Add(itemCategory);
@@ -419,11 +416,11 @@ namespace DordeTra
 
             if (help.TutorialID == -1)
             {
-                returnValue = th.Add(help);                
+                returnValue = helpController.Add(help);                
             }
             else
             {
-                th.Update(help);  
+                helpController.Update(help);  
                 returnValue = help.TutorialID;
             }
 
