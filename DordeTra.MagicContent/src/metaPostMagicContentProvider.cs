@@ -89,15 +89,14 @@ namespace DordeTra
 		public Item[] GetRecentItems(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings, int numberOfItems, RecentItemsRequestType requestType, string providerKey)
 		{
 			List<Item> items = new List<Item>();
-			List<ModuleInfoStruct> modules = new List<ModuleInfoStruct>();
 			List<DnnModuleInfoStruct> userModules = MetaPostServices.GetEditableModules(providerKey, userInfo.UserID, portalSettings.PortalId);
 			if (userModules.Count > 0)
 			{
 				int count = 0;
 				foreach (DnnModuleInfoStruct userModuleInfo in userModules)
 				{
-					ContentController mc = new ContentController();
-					ArrayList contentList = mc.GetContentByModule(userModuleInfo.ModuleId);
+					ContentController cc = new ContentController();
+					ArrayList contentList = cc.GetContentByModule(userModuleInfo.ModuleId);
 					ModuleController modc = new ModuleController();
 					Hashtable moduleSettings = modc.GetModuleSettings(userModuleInfo.ModuleId);
 
@@ -148,8 +147,8 @@ namespace DordeTra
 		public Item GetItem(string itemId, UserInfo userInfo, PortalSettings portalSettings, ItemType itemType)
 		{
 			Item item = new Item();
-			ContentController mc = new ContentController();
-			ContentInfo contentInfo = mc.GetContentByID(Convert.ToInt32(itemId));
+			ContentController cc = new ContentController();
+			ContentInfo contentInfo = cc.GetContentByID(Convert.ToInt32(itemId));
 			List<string> categories = new List<string>();
 
 			// now we need to get the module info to determine
@@ -203,8 +202,7 @@ namespace DordeTra
 		public bool EditItem(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings, Item item)
 		{
 			ContentController cc = new ContentController();
-			ContentInfo contentInfo = null;
-			contentInfo = cc.GetContentByID(Convert.ToInt32(item.ItemId));
+			ContentInfo contentInfo = cc.GetContentByID(Convert.ToInt32(item.ItemId));
 			MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, contentInfo.ModuleId.ToString(), MetaPostServices.GetModulesForUser(ProviderKey, userInfo.UserID, portalSettings.PortalId));
 
 			ModuleController modc = new ModuleController();
@@ -247,9 +245,7 @@ namespace DordeTra
 				{
 					MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, item.StyleId, MetaPostServices.GetModulesForUser(ProviderKey, userInfo.UserID, portalSettings.PortalId));
 					ModuleController modc = new ModuleController();
-					ContentInfo contentInfo = null;
-
-					contentInfo = GetContentInfoFromStyleId(Convert.ToInt32(item.StyleId), portalSettings);
+					ContentInfo contentInfo = GetContentInfoFromStyleId(Convert.ToInt32(item.StyleId), portalSettings);
 
 					if (item.StyleDetectionPost == true)
 					{
@@ -334,12 +330,11 @@ namespace DordeTra
 		{
 			// these numbers start at 2000000 to give us plenty of room
 			// between pre-defined categories (must also add these to our treatment of "retreivng the item")
-			ItemCategoryInfo[] itemCategories = null;
 			RoleController roleController = new RoleController();
 			ArrayList roles = roleController.GetPortalRoles(portalSettings.PortalId);
 			LocaleCollection enabledLocales = Localization.GetEnabledLocales();
 			int categoriesCount = 7 + enabledLocales.Count + roles.Count;
-			itemCategories = new ItemCategoryInfo[categoriesCount];
+			ItemCategoryInfo[] itemCategories = new ItemCategoryInfo[categoriesCount];
 
 			ItemCategoryInfo info = new ItemCategoryInfo();
 
@@ -420,11 +415,11 @@ namespace DordeTra
 			ItemCategoryInfo localeCategory;
 			foreach (string locale in enabledLocales.Keys)
 			{
-				Locale locale2 = enabledLocales[locale];
+				Locale enabledLocale = enabledLocales[locale];
 				localeCategory = new ItemCategoryInfo();
-				CultureInfo cultureInfo = CultureInfo.CreateSpecificCulture(locale2.Code);
+				CultureInfo cultureInfo = CultureInfo.CreateSpecificCulture(enabledLocale.Code);
 				localeCategory.CategoryId = Convert.ToInt32("9999" + cultureInfo.LCID);
-				localeCategory.CategoryName = locale2.Code;
+				localeCategory.CategoryName = enabledLocale.Code;
 				localeCategory.Description = localeCategory.CategoryName;
 				localeCategory.HtmlUrl = "http://www.blog-categories.example/" + localeCategory.CategoryId.ToString();
 				localeCategory.RssUrl = "http://www.blog-categories.example/" + localeCategory.CategoryId.ToString();
@@ -520,7 +515,6 @@ namespace DordeTra
 
 		public int NewCategory(string moduleLevelId, NewItemCategory category, UserInfo userInfo, PortalSettings portalSettings)
 		{
-			ModuleController mc = new ModuleController();
 			throw new MetaPostException("FeatureNotImplemented", "This feature is currently not implemented.");
 		}
 
@@ -534,11 +528,11 @@ namespace DordeTra
 			ContentInfo contentInfo = new ContentInfo();
 
 			ArrayList contentList = cc.GetContentByModule(moduleId);
-			foreach (ContentInfo contentInfo2 in contentList)
+			foreach (ContentInfo moduleContent in contentList)
 			{
-				if (contentInfo2.Role == "GENERIC" && contentInfo2.Locale == cultureInfo.Name)
+				if (moduleContent.Role == "GENERIC" && moduleContent.Locale == cultureInfo.Name)
 				{
-					contentInfo = contentInfo2;
+					contentInfo = moduleContent;
 				}
 			}
 			if (contentInfo.Locale == null)
