@@ -61,17 +61,17 @@ namespace DordeTra
 
 		public ModuleInfoStruct[] GetModulesForUser(UserInfo userInfo, PortalSettings portalSettings, string providerKey)
 		{
-			ModuleInfoStruct[] moduleInfoStruct = new ModuleInfoStruct[1];
+			ModuleInfoStruct[] modules = new ModuleInfoStruct[1];
 
-			ModuleInfoStruct _moduleInfoStruct = new ModuleInfoStruct();
-			_moduleInfoStruct.ModuleLevelId = portalSettings.PortalId.ToString();
-			_moduleInfoStruct.ModuleName = portalSettings.PortalName;
+			ModuleInfoStruct module = new ModuleInfoStruct();
+			module.ModuleLevelId = portalSettings.PortalId.ToString();
+			module.ModuleName = portalSettings.PortalName;
 
-			_moduleInfoStruct.Url = MetaPostServices.GetRedirectUrl(providerKey, portalSettings.HomeTabId);
+			module.Url = MetaPostServices.GetRedirectUrl(providerKey, portalSettings.HomeTabId);
 
-			moduleInfoStruct[0] = _moduleInfoStruct;
+			modules[0] = module;
 
-			return moduleInfoStruct;
+			return modules;
 		}
 
 		public Item[] GetRecentItems(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings, int numberOfItems, RecentItemsRequestType requestType, string providerKey)
@@ -79,7 +79,6 @@ namespace DordeTra
 			MetaPostServices.AuthorizeUser(AuthorizationType.UserName, portalSettings.PortalId.ToString(), this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
 
 			List<Item> itemList = new List<Item>();
-			List<ModuleInfoStruct> availableModules = new List<ModuleInfoStruct>();
 
 			List<DnnModuleInfoStruct> blogs = MetaPostServices.GetEditableModules(providerKey, userInfo.UserID, portalSettings.PortalId);
 
@@ -126,8 +125,7 @@ namespace DordeTra
 
 			int intItemId = Convert.ToInt32(itemId);
 
-			var returningItem = new ProviderStructs.HtmlInfoStruct();
-			returningItem = this.GetHtmlText(intItemId);
+			var returningItem = this.GetHtmlText(intItemId);
 
 			item.Title = HttpUtility.HtmlDecode(returningItem.Title) ?? "";
 			item.Content = HttpUtility.HtmlDecode(returningItem.DesktopHtml);
@@ -154,7 +152,7 @@ namespace DordeTra
 			MetaPostServices.AuthorizeUser(AuthorizationType.UserName, moduleLevelId, this.GetModulesForUser(userInfo, portalSettings, this.ProviderKey));
 
 			// Get a list of images used in the item and remove the special token
-			List<string> tInfo = MetaPostServices.GetImageListFromItem(ref item);
+			List<string> imageList = MetaPostServices.GetImageListFromItem(ref item);
 
 
 			string moduleId = string.Empty;
@@ -165,12 +163,12 @@ namespace DordeTra
 				try
 				{
 					ProviderStructs.HtmlInfoStruct returningItem = this.GetHtmlText(Convert.ToInt32(item.StyleId));
-					string oC = returningItem.DesktopHtml;
-					string oT = returningItem.Title;
+					string originalHtml = returningItem.DesktopHtml;
+					string originalTitle = returningItem.Title;
 
 					MetaPostServices.SetTempStyleValue(userInfo.UserID, "styleId", item.StyleId);
-					MetaPostServices.SetTempStyleValue(userInfo.UserID, "content", oC);
-					MetaPostServices.SetTempStyleValue(userInfo.UserID, "title", oT);
+					MetaPostServices.SetTempStyleValue(userInfo.UserID, "content", originalHtml);
+					MetaPostServices.SetTempStyleValue(userInfo.UserID, "title", originalTitle);
 
 					if (string.IsNullOrEmpty(returningItem.DesktopHtml))
 					{
@@ -210,7 +208,7 @@ namespace DordeTra
 				throw new MetaPostException("FeatureNotImplemented", "This feature is currently not implemented.");
 			}
 
-			MetaPostServices.SaveItemImages(Convert.ToInt32(moduleId), tInfo, this.ProviderKey, portalSettings, userInfo.UserID);
+			MetaPostServices.SaveItemImages(Convert.ToInt32(moduleId), imageList, this.ProviderKey, portalSettings, userInfo.UserID);
 
 			return moduleId;
 		}
@@ -221,7 +219,7 @@ namespace DordeTra
 			MetaPostServices.AuthorizeUser(AuthorizationType.ModuleId, Convert.ToString(item.ItemId), MetaPostServices.GetModulesForUser(this.ProviderKey, userInfo.UserID, portalSettings.PortalId));
 
 			// Get a list of images used in the item and remove the special token
-			List<string> tInfo = MetaPostServices.GetImageListFromItem(ref item);
+			List<string> imageList = MetaPostServices.GetImageListFromItem(ref item);
 
 			this.ExtractSummaryFromExtendedContent(ref item);
 
@@ -237,7 +235,7 @@ namespace DordeTra
 				portalSettings.PortalId);
 
 			// save the images and add tokens to them
-			MetaPostServices.SaveItemImages(Convert.ToInt32(item.ItemId), tInfo, this.ProviderKey, portalSettings, userInfo.UserID);
+			MetaPostServices.SaveItemImages(Convert.ToInt32(item.ItemId), imageList, this.ProviderKey, portalSettings, userInfo.UserID);
 
 			// Update the cache
 			ModuleController ctrl = new ModuleController();
@@ -291,8 +289,7 @@ namespace DordeTra
 
 		public ItemCategoryInfo[] GetCategories(string moduleLevelId, UserInfo userInfo, PortalSettings portalSettings)
 		{
-			ItemCategoryInfo[] categoryInfo = null;
-			return categoryInfo;
+			return null;
 		}
 
 		public bool SetItemCategories(string itemId, ItemCategory[] itemCategories, UserInfo userInfo, PortalSettings portalSettings)
@@ -302,15 +299,12 @@ namespace DordeTra
 
 		public ItemCategory[] GetItemCategories(string itemId, UserInfo userInfo, PortalSettings portalSettings)
 		{
-			ItemCategory[] ic = null;
-			return ic;
+			return null;
 		}
 
 		public int NewCategory(string moduleLevelId, NewItemCategory category, UserInfo userInfo, PortalSettings portalSettings)
 		{
-			int categoryId = 0;
-			ModuleController controller = new ModuleController();
-			return categoryId;
+			return 0;
 		}
 
 		public void AddHtmlText(int moduleId, string desktopHtml, string desktopSummary, int userId, bool isPublished, int portalId)
