@@ -143,9 +143,9 @@ Partial Public Class HandoutSettings
         For Each enumValue As Integer In [Enum].GetValues(GetType(HandoutOptionType))
             Dim lstItem As New ListItem()
             lstItem.Value = [Enum].GetName(GetType(HandoutOptionType), enumValue)
-            ' The member with value 0 uses its bare name as the resource key in both lists.
+            ' None uses its bare name as the resource key in both lists.
             ' Other members add "Footer" or "Header", for example "TextFooter".
-            If (enumValue <> 0) Then
+            If (enumValue <> HandoutOptionType.None) Then
                 lstItem.Text = Localization.GetString([Enum].GetName(GetType(HandoutOptionType), enumValue) & "Footer", LocalResourceFile)
             Else
                 lstItem.Text = Localization.GetString([Enum].GetName(GetType(HandoutOptionType), enumValue), LocalResourceFile)
@@ -156,7 +156,7 @@ Partial Public Class HandoutSettings
         For Each enumValue As Integer In [Enum].GetValues(GetType(HandoutOptionType))
             Dim lstItem As New ListItem()
             lstItem.Value = [Enum].GetName(GetType(HandoutOptionType), enumValue)
-            If (enumValue <> 0) Then
+            If (enumValue <> HandoutOptionType.None) Then
                 lstItem.Text = Localization.GetString([Enum].GetName(GetType(HandoutOptionType), enumValue) & "Header", LocalResourceFile)
             Else
                 lstItem.Text = Localization.GetString([Enum].GetName(GetType(HandoutOptionType), enumValue), LocalResourceFile)
@@ -266,7 +266,7 @@ Partial Public Class HandoutSettings
             Dim role As ListItem = CType(e.Item.DataItem, ListItem)
             If (role IsNot Nothing) Then
 
-                Dim roleName As String = CType(e.Item.DataItem, ListItem).Value
+                Dim roleName As String = role.Value
                 Dim chkSubmit As CheckBox = CType(e.Item.FindControl("chkSubmit"), CheckBox)
 
                 ' The administrator role is always shown checked and locked, whatever the
