@@ -1,5 +1,6 @@
 // Stand-in for the DNN Announcements module (third-party, not in this project): the members that
-// MetaPostProvider.Announcements calls, over the Announcements table of Announcements.SqlDataProvider.
+// MetaPostProvider.Announcements calls, over the Announcements table of
+// Announcements.SqlDataProvider.
 using System;
 using System.Collections;
 

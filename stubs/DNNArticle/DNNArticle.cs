@@ -1,5 +1,5 @@
-// Stand-in for the DNNArticle module (third-party, not in this project): the members that DordeTra.DNNArticle
-// calls, over the tables and procedures of DNNArticle.SqlDataProvider.
+// Stand-in for the DNNArticle module (third-party, not in this project): the members that
+// DordeTra.DNNArticle calls, over the tables and procedures of DNNArticle.SqlDataProvider.
 using System;
 using System.Collections;
 using System.Collections.Generic;

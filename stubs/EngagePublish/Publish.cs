@@ -1,5 +1,6 @@
 // Stand-in for the Engage: Publish module (third-party, not in this project): the members that
-// DordeTra.EngagePublish calls, over the tables, view and procedures of EngagePublish.SqlDataProvider.
+// DordeTra.EngagePublish calls, over the tables, view and procedures of
+// EngagePublish.SqlDataProvider.
 using System;
 using System.Collections;
 using System.Data;

@@ -1,5 +1,6 @@
 // Stand-in for the ExpandableTextHtml module (third-party, not in this project): the members that
-// DordeTra.ExpandableTextHtml calls, over the ICG_ETH_ExpandableTextHtmlc table of ExpandableTextHtml.SqlDataProvider.
+// DordeTra.ExpandableTextHtml calls, over the ICG_ETH_ExpandableTextHtmlc table of
+// ExpandableTextHtml.SqlDataProvider.
 using System;
 using System.Collections.Generic;
 
@@ -25,7 +26,8 @@ namespace ICG.Modules.ExpandableTextHtml.Components
     public class ExpandableTextHtmlController
     {
         /// <summary>
-        /// The module's items in their sort order (the only order DordeTra.ExpandableTextHtml asks for: an empty orderBy).
+        /// The module's items in their sort order (the only order DordeTra.ExpandableTextHtml asks for:
+        /// an empty orderBy).
         /// </summary>
         public List<ExpandableTextHtmlInfo> GetExpandableTextHtmls(int moduleId, string orderBy)
         {

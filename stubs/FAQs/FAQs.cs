@@ -1,5 +1,5 @@
-// Stand-in for the DNN FAQs module (third-party, not in this project): the members that DordeTra.FAQs
-// calls, over the FAQs and FAQsCategory tables of FAQs.SqlDataProvider.
+// Stand-in for the DNN FAQs module (third-party, not in this project): the members that
+// DordeTra.FAQs calls, over the FAQs and FAQsCategory tables of FAQs.SqlDataProvider.
 using System;
 using System.Collections;
 
@@ -17,7 +17,8 @@ namespace DotNetNuke.Modules.FAQs
         /// </summary>
         public int CategoryId = Null.NullInteger;
         /// <summary>
-        /// Question and answer are stored as the caller gives them (DordeTra.FAQs stores them HTML-encoded).
+        /// Question and answer are stored as the caller gives them (DordeTra.FAQs stores them
+        /// HTML-encoded).
         /// </summary>
         public string Question;
         public string Answer;

@@ -1,5 +1,5 @@
-// Stand-in for the DNN Help module (third-party, not in this project): the members that DordeTra.Help
-// calls, over the Help tables of Help.SqlDataProvider.
+// Stand-in for the DNN Help module (third-party, not in this project): the members that
+// DordeTra.Help calls, over the Help tables of Help.SqlDataProvider.
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -1,5 +1,5 @@
-// Stand-in for DNN's Text/HTML module (not in this project): the members that DordeTra.TextHtml calls, over
-// the versioned HtmlText table of Html.SqlDataProvider.
+// Stand-in for DNN's Text/HTML module (not in this project): the members that DordeTra.TextHtml
+// calls, over the versioned HtmlText table of Html.SqlDataProvider.
 using System;
 
 using DotNetNuke.Common.Utilities;
